@@ -1,0 +1,30 @@
+Imports System.Net.Sockets
+
+Public Class Factory
+
+    Public Function ConstruirConexion(ByVal ClienteTCP As TcpClient, _
+                                ByVal FormateadorMensajes As FormateadorMensajes.absFormateadorMensajes, _
+                                ByVal TipoDeEncriptacion As Integer, _
+                                ByVal Certificado As CertificadoSSL, _
+                                ByVal EsTCPServer As Boolean) As absConexion
+
+        Select Case TipoDeEncriptacion
+            Case 0
+                Return New ConexionTextoPlano(ClienteTCP, FormateadorMensajes)
+            Case 1
+                Return New ConexionSSL(ClienteTCP, FormateadorMensajes, Certificado, Authentication.SslProtocols.Ssl2, EsTCPServer)
+            Case 2
+                Return New ConexionSSL(ClienteTCP, FormateadorMensajes, Certificado, Authentication.SslProtocols.Ssl3, EsTCPServer)
+            Case 3
+                Return New ConexionSSL(ClienteTCP, FormateadorMensajes, Certificado, Authentication.SslProtocols.Tls, EsTCPServer)
+            Case 4
+                Throw New System.Exception("TIPO DE ENCRIPTACION " & TipoDeEncriptacion & " NO IMPLEMENTADA")
+            Case 5
+                Throw New System.Exception("TIPO DE ENCRIPTACION " & TipoDeEncriptacion & " NO IMPLEMENTADA")
+            Case Else
+                Throw New System.Exception("TIPO DE ENCRIPTACION " & TipoDeEncriptacion & " NO IMPLEMENTADA")
+        End Select
+
+    End Function
+
+End Class

@@ -1,0 +1,184 @@
+Imports System.Drawing.Printing
+
+Public Class frmConfiguracionImpresora
+
+    ''' <summary>
+    ''' Holds one printer model entry. DisplayMember reads NomTipoImpresora by name, so renaming the
+    ''' properties breaks the combo text.
+    ''' </summary>
+    Private Class TipoImpresoraItem
+        Property IdTipoImpresora As Integer
+        Property NomTipoImpresora As String
+    End Class
+
+    Private Sub frmConfiguracion_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        CargarConfiguracion()
+    End Sub
+
+    Private Sub CargarConfiguracion()
+        Dim strImpresoraPorDefecto As String = Configuracion.ObtenerImpresoraPorDefecto()
+        Dim intTipoImpresora As Integer = Configuracion.ObtenerTipoImpresoraPorDefecto()
+        Dim intCantidadDeCopias As Integer = Configuracion.ObtenerCantidadDeCopiasPorDefecto()
+
+        CargarComboImpresoras(strImpresoraPorDefecto)
+        CargarComboTipoImpresoras(intTipoImpresora)
+        ' NumericUpDown throws if the value is outside its Minimum to Maximum range, which the
+        ' designer leaves at 0 to 100.
+        spinCantidadCopias.Value = intCantidadDeCopias
+        txtMargen.Text = Configuracion.ObtenerMargenIzquierdoImpresora()
+        chkSaltoDeLinea.Checked = Configuracion.ObtenerSaltoDeLineaImpresora()
+
+    End Sub
+
+    ''' <summary>
+    ''' Rebuilds the model list and selects the entry whose id equals the stored type; with no
+    ''' match, nothing is selected. The ids are the saved values, so keep each id tied to its model.
+    ''' </summary>
+    Private Sub CargarComboTipoImpresoras(ByVal TipoImpresora As Integer)
+
+        Me.cmbTipoImpresora.Items.Clear()
+        Me.cmbTipoImpresora.ValueMember = "IdTipoImpresora"
+        Me.cmbTipoImpresora.DisplayMember = "NomTipoImpresora"
+
+
+        Dim item1 As New TipoImpresoraItem
+        item1.IdTipoImpresora = 0
+        item1.NomTipoImpresora = "Tickets Generica"
+        Me.cmbTipoImpresora.Items.Add(item1)
+        If (TipoImpresora = item1.IdTipoImpresora) Then
+            Me.cmbTipoImpresora.SelectedItem = item1
+        End If
+
+        Dim item2 As New TipoImpresoraItem
+        item2.IdTipoImpresora = 1
+        item2.NomTipoImpresora = "Tickeadora Citizen"
+        Me.cmbTipoImpresora.Items.Add(item2)
+        If (TipoImpresora = item2.IdTipoImpresora) Then
+            Me.cmbTipoImpresora.SelectedItem = item2
+        End If
+
+        Dim item8 As New TipoImpresoraItem
+        item8.IdTipoImpresora = 2
+        item8.NomTipoImpresora = "Rongta"
+        Me.cmbTipoImpresora.Items.Add(item8)
+        If (TipoImpresora = item8.IdTipoImpresora) Then
+            Me.cmbTipoImpresora.SelectedItem = item8
+        End If
+
+        Dim item9 As New TipoImpresoraItem
+        item9.IdTipoImpresora = 3
+        item9.NomTipoImpresora = "Bematech"
+        Me.cmbTipoImpresora.Items.Add(item9)
+        If (TipoImpresora = item9.IdTipoImpresora) Then
+            Me.cmbTipoImpresora.SelectedItem = item9
+        End If
+
+        Dim item10 As New TipoImpresoraItem
+        item10.IdTipoImpresora = 4
+        item10.NomTipoImpresora = "Epson"
+        Me.cmbTipoImpresora.Items.Add(item10)
+        If (TipoImpresora = item10.IdTipoImpresora) Then
+            Me.cmbTipoImpresora.SelectedItem = item10
+        End If
+
+        Dim item11 As New TipoImpresoraItem
+        item11.IdTipoImpresora = 5
+        item11.NomTipoImpresora = "StarMicronics"
+        Me.cmbTipoImpresora.Items.Add(item11)
+        If (TipoImpresora = item11.IdTipoImpresora) Then
+            Me.cmbTipoImpresora.SelectedItem = item11
+        End If
+
+        Dim item12 As New TipoImpresoraItem
+        item12.IdTipoImpresora = 6
+        item12.NomTipoImpresora = "Laser A4"
+        Me.cmbTipoImpresora.Items.Add(item12)
+        If (TipoImpresora = item12.IdTipoImpresora) Then
+            Me.cmbTipoImpresora.SelectedItem = item12
+        End If
+
+        Dim item13 As New TipoImpresoraItem
+        item13.IdTipoImpresora = 7
+        item13.NomTipoImpresora = "Tickets SoloTexto"
+        Me.cmbTipoImpresora.Items.Add(item13)
+        If (TipoImpresora = item13.IdTipoImpresora) Then
+            Me.cmbTipoImpresora.SelectedItem = item13
+        End If
+
+
+    End Sub
+
+    ''' <summary>
+    ''' Builds the list as "Sin definir", then the installed printers, then "NO IMPRIMIR". The
+    ''' stored name selects its entry; otherwise index 0 stays selected.
+    ''' </summary>
+    Private Sub CargarComboImpresoras(ByVal NomImpresora As String)
+
+        Me.cmbImpresoras.Items.Clear()
+        Me.cmbImpresoras.Items.Add("Sin definir")
+        Me.cmbImpresoras.SelectedIndex = 0
+
+        For Each NombreImpresora As String In PrinterSettings.InstalledPrinters
+
+            Me.cmbImpresoras.Items.Add(NombreImpresora)
+
+            If NomImpresora = NombreImpresora Then
+                Me.cmbImpresoras.SelectedIndex = Me.cmbImpresoras.Items.Count - 1
+            End If
+        Next
+
+        Dim sinImpresora As String = "NO IMPRIMIR"
+        Me.cmbImpresoras.Items.Add(sinImpresora)
+
+        If (NomImpresora.Equals(sinImpresora)) Then
+            Me.cmbImpresoras.SelectedIndex = Me.cmbImpresoras.Items.Count - 1
+        End If
+
+    End Sub
+
+    Private Sub btnGuardar_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnGuardar.Click
+
+        Dim strImpresoraPorDefecto As String = ""
+        ' Validation must run first, since CInt on the margin text below throws on non-numeric
+        ' input.
+        If Not (ValidarDato()) Then
+            Exit Sub
+        End If
+        ' Index 0 is "Sin definir" and is saved as an empty name, while "NO IMPRIMIR" is saved as
+        ' its own text.
+        If Me.cmbImpresoras.SelectedIndex > 0 Then
+            strImpresoraPorDefecto = Me.cmbImpresoras.Text
+        End If
+
+        Dim item = DirectCast(Me.cmbTipoImpresora.SelectedItem, TipoImpresoraItem)
+        Dim intTipoImpresora As Integer = CInt(item.IdTipoImpresora)
+        Dim intCantidadDeCopias As Integer = 1
+        ' The Decimal Value converts implicitly to Integer.
+        intCantidadDeCopias = Me.spinCantidadCopias.Value
+        Configuracion.GuardarImpresoraPorDefecto(strImpresoraPorDefecto, intTipoImpresora, intCantidadDeCopias, CInt(txtMargen.Text), chkSaltoDeLinea.Checked, "")
+        MsgBox("¡Configuración guardada correctamente!", MsgBoxStyle.Information)
+
+        Me.Close()
+    End Sub
+
+    ''' <summary>
+    ''' Accepts only numeric margin text from 0 to 9 and puts focus back on the box otherwise.
+    ''' Fractional text inside the range also passes, and CInt rounds it when saving.
+    ''' </summary>
+    Private Function ValidarDato() As Boolean
+        Dim bOk As Boolean = False
+        If Not IsNumeric(txtMargen.Text) Then
+            MsgBox("Margen Izquierdo Debe ser Valor Numerico", MsgBoxStyle.Information)
+            txtMargen.Focus()
+        Else
+            If Not (Val(txtMargen.Text) >= 0 AndAlso Val(txtMargen.Text) <= 9) Then
+                MsgBox("Margen Izquierdo Debe ser Valor 0 a 9", MsgBoxStyle.Information)
+                txtMargen.Focus()
+            Else
+                bOk = True
+            End If
+        End If
+        Return bOk
+    End Function
+
+End Class
