@@ -83,7 +83,7 @@ Public Class TCPClient
     Private _TipoEncriptacion As ITransActTCPClient.TipoEncriptacion
     Private _TipoMetaDataMensaje As ITransActTCPClient.TipoMetaDataMensajes
     Private _Certificado As CertificadoSSL
-    Private _ClienteTCP As TcpClient
+    Private _ClienteTCP As Sockets.TcpClient
     Private _CnxDireccionIP As String
     Private _CnxPuerto As Integer
     Private _DireccionIP As String
@@ -479,7 +479,7 @@ Public Class TCPClient
         Dim Conexion As Boolean = False
         Try
             Dim IpServer As New IPEndPoint(IPDireccion, IPPuerto)
-            Dim TmpClient As New TcpClient
+            Dim TmpClient As New Sockets.TcpClient
             TmpClient.Connect(IpServer)
             If TmpClient.Connected Then
                 _ClienteTCP = TmpClient
@@ -519,7 +519,7 @@ Public Class TCPClient
     End Sub
 
     Private Function TipoEncriptacionRequiereCertificado() As Boolean
-        If _TipoEncriptacion <> ITransActTCPClient.TipoEncriptacion.NO_ENCRIPTADO Then
+        If _TipoEncriptacion <> ITransActTCPClient.TipoEncriptacion.TextoPlano Then
             Return True
         Else : Return False
         End If
@@ -534,7 +534,7 @@ Public Class TCPClient
     End Function
 
     Private Function TipoMetaDataRequiereFormateadorMensajes() As Boolean
-        If _TipoMetaDataMensaje <> ITransActTCPClient.TipoMetaDataMensajes.SIN_METADATA Then
+        If _TipoMetaDataMensaje <> ITransActTCPClient.TipoMetaDataMensajes.SinMetaData Then
             Return True
         Else : Return False
         End If

@@ -102,7 +102,7 @@ Public Class ColaAutomatica
 
         SyncLock _LockCola
 
-            If _Cola.Count > _CantMaximaElementosEnCola Then
+            If _Cola.Count >= _CantMaximaElementosEnCola Then
                 xError = True
             Else
                 _Cola.Enqueue(Elemento)

@@ -207,6 +207,9 @@ Public Class CertificadoSSL
 
         Return _Inst
     End Function
+    Public Shared Function FromFilePFX(Path As String) As CertificadoSSL
+        Return FromHex(ByteToHex(IO.File.ReadAllBytes(Path)))
+    End Function
     Public Function ObtenerCertificado() As Byte()
         Return HexToByte(_CertificadoSSLHexadecimal)
     End Function

@@ -23,6 +23,8 @@ Public Interface IBridgeUSB
     Function ListaDePOSConectados() As DataTable
 
     Sub ActualizarEstadoProxy()
+    Sub DescargarActualizacionAlPos(ByVal Fichero As String, ByVal Nombre As String)
+    Sub NotificarCambioEstadoProxy(ByVal Estado As String, ByVal IpServer As String, ByVal Puerto As String)
 
     Event PosConectado(ByVal Emp As String, ByVal Trm As String, ByVal Modelo As String, ByVal NroSerie As String)
     Event POSDesconectado(ByVal Emp As String, ByVal Trm As String, ByVal Modelo As String, ByVal NroSerie As String)
