@@ -94,7 +94,7 @@ Friend Class CnxTCPSwitch
             ' connection or 5 seconds after the first packet arrived. That time is counted
             ' from the first packet, not the latest, and once any packet has arrived the
             ' message timeout no longer applies.
-            While _CnxTCP.EstadoConexion = Common.TCP.Client.ITransActTCPClient.EstadoClienteConectado.Conectado
+            While _CnxTCP.EstadoConexion = Common.TCP.Client.ITransActTCPClient.EstadoClienteConectado.ConexionEstablecida
                 If _CantPaquetesHttp > 0 Then
                     If DateDiff(DateInterval.Second, _TiempoArriboPrimerPaqueteHttp, Now) > SegsRefreshWaitRespuesta Then
                         LoguearTraza("Tiempo de demora entre paquetes excede los " & SegsRefreshWaitRespuesta & " segs, revise velocidad de conexion (POSIBLE MENSAJE INCOMPLETO). Direccion: " & ipDestinoUsado & ":" & PuertoDestinoUsado)
@@ -164,7 +164,7 @@ Friend Class CnxTCPSwitch
         _CnxTCP.Conectar()
         Dim timeout As Boolean = False
 
-        While Not _CnxTCP.EstadoConexion = Common.TCP.Client.ITransActTCPClient.EstadoClienteConectado.Conectado
+        While Not _CnxTCP.EstadoConexion = Common.TCP.Client.ITransActTCPClient.EstadoClienteConectado.ConexionEstablecida
             ' Polls every 30 ms until connected or until _SegundosTimeoutCnx is exceeded. In
             ' the latter case it throws instead of returning False.
             If DateDiff(DateInterval.Second, DBLTiempoInicio, Now) > _SegundosTimeoutCnx Then
@@ -182,7 +182,7 @@ Friend Class CnxTCPSwitch
             Threading.Thread.Sleep(30)
         End While
 
-        If _CnxTCP.EstadoConexion = Common.TCP.Client.ITransActTCPClient.EstadoClienteConectado.Conectado Then
+        If _CnxTCP.EstadoConexion = Common.TCP.Client.ITransActTCPClient.EstadoClienteConectado.ConexionEstablecida Then
             ' Records which server actually accepted the connection, since the client also
             ' holds the other address as DireccionIP2. The next call then tries that server
             ' first.

@@ -38,8 +38,8 @@ Friend Class ComPOSController
     Const PREFIJO_NOMBRE_PUERTO As String = "COM"
     Const PREFIJO_LLAVE_INICIO As String = "<"
     Const PREFIJO_LLAVE_FIN As String = ">"
-    Const SEPARADOR_INICIO_MENSAJE As String = ControlChars.Stx
-    Const SEPARADOR_FIN_MENSAJE As String = ControlChars.Etx
+    Const SEPARADOR_INICIO_MENSAJE As String = Chr(2)
+    Const SEPARADOR_FIN_MENSAJE As String = Chr(3)
 
     ''' <summary>
     ''' Touched by DataReceived threads and by callers, so every access goes through SyncLock on

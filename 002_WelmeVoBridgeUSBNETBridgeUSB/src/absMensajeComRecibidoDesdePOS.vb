@@ -1,4 +1,4 @@
-Imports Nad2010
+Imports WelmeVo.Common.Formatter
 
 ''' <summary>
 ''' Base for every message the terminal sends. A message is framed as "&lt;INICMD&gt;" + a 6-char
@@ -126,7 +126,7 @@ Public MustInherit Class absMensajeComRecibidoDesdePOS
     ''' plus its hex form. ObtenerValorSubComando reverses this.
     ''' </summary>
     Private Function FormatearMsgParaSubComando(Msg As String) As String
-        Dim formateador As New Nad2010.NadFormato()
+        Dim formateador As New FormatoASCII()
 
         Dim indexInicioSubComando As Integer = Msg.IndexOf(INICIO_ELEMENTO & PREFIJO_MENSAJE & FIN_ELEMENTO)
 
@@ -155,7 +155,7 @@ Public MustInherit Class absMensajeComRecibidoDesdePOS
     End Function
 
     Private Function ObtenerValorSubComando(strVal As String) As String
-        Dim formateador As New Nad2010.NadFormato()
+        Dim formateador As New FormatoASCII()
         strVal = strVal.Substring(SUBCOMANDO_MENSAJE.Length, Len(strVal) - SUBCOMANDO_MENSAJE.Length)
         strVal = formateador.HEXtoASCII(strVal)
         Return strVal
