@@ -399,8 +399,8 @@ Public Class POS
             Dim Impresora As New Global.WelmeVo.BridgeUSB.NET.Impresion.ImpresionImp
 
             Impresora.ImpresoraPorDefecto = _ImpresoraPorDefecto
-            Impresora.TipoImpresoraDefecto = _TipoImpresionDefecto
-            Impresora.CantidadCopiasDefecto = _CantidadCopiasDefecto
+            Impresora.TipoImpresoraPorDefecto = _TipoImpresionDefecto
+            Impresora.CantidadCopiasPorDefecto = _CantidadCopiasDefecto
             Impresora.MargenIzquierdo = _MargenIzquierdoImpresora
             Impresora.ComandoDeCorte = _ComandoDeCorteImpresora
             Impresora.SaltoDeLinea = _SaltoDeLineaImpresora

@@ -290,7 +290,7 @@ Public Class POSController
             ' se acaba de agregar un caso de POS que no tiene TermCod para i711 y de emp cod -1
             'si el EMP Cod viene por acquirer entra al cod -1, caso contra, se lanza la puteada
             'el no tener hardware fuera evidencia en el acquirer
-            BuscarPOS("-1", "-1")
+            p = BuscarPOS("-1", "-1")
         End If
 
         If IsNothing(p) Then
