@@ -136,6 +136,7 @@ Public Class BridgeProgramaTests
         ' The SoloTexto key wins when it is not blank.
         Assert.Equal(3, CInt(Programa.Llamar("ObtenerMargenIzquierdoImpresora")))
         Assert.Equal("1B69", CStr(Programa.Llamar("ObtenerComandoDeCorteImpresora")))
+        Directory.Delete(Path.GetDirectoryName(Exe), True)
     End Sub
 
     <Fact>
@@ -156,6 +157,7 @@ Public Class BridgeProgramaTests
         Assert.Equal(0, CInt(Programa.Llamar("ObtenerMargenIzquierdoImpresora")))
         Assert.Equal("", CStr(Programa.Llamar("ObtenerComandoDeCorteImpresora")))
         Assert.Equal(0, CInt(Programa.Llamar("ObtenerPuertoBridgeUSB")))
+        Directory.Delete(Path.GetDirectoryName(Exe), True)
     End Sub
 
     ''' <summary>
@@ -194,6 +196,7 @@ Public Class BridgeProgramaTests
         Dim Abiertos As String = File.ReadAllText(Firewall)
         Assert.Contains("3986;6;WelmeVoBridgeUSBNET - Bridge USB", Abiertos)
         Assert.Contains("3987;6;WelmeVoBridgeUSBNET - Impresion", Abiertos)
+        Directory.Delete(Path.GetDirectoryName(Exe), True)
     End Sub
 
 End Class

@@ -10,5 +10,3 @@ Imports System.Runtime.InteropServices
 ' (1.1.0.0 gives "010000").
 <Assembly: AssemblyVersion("1.1.0.0")>
 <Assembly: AssemblyFileVersion("1.1.0.0")>
-
-<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("Tests")>
