@@ -161,10 +161,10 @@ Public Class BridgeProgramaTests
     End Sub
 
     ''' <summary>
-    ''' Commit with the parameters Windows' installutil hands it. Under Mono, AsignarPermisosACarpeta
-    ''' always fails (GetAccessControl) and Commit ends in a message box, which blocks on a display
-    ''' or throws without one: the settings are written before that, so Commit runs on its own
-    ''' thread for a bounded time.
+    ''' Commit with the parameters Windows' installutil hands it. Under Mono, Commit ends in a
+    ''' message box (no Run key in Mono's registry, no GetAccessControl) after it has written the
+    ''' settings: without a display that box throws at once, so DISPLAY is cleared, and Commit runs
+    ''' on its own thread for a bounded time.
     ''' </summary>
     <Fact>
     Public Sub Instalador_CommitEscribePuertosActualizacionYModoInactivo()
@@ -172,6 +172,7 @@ Public Class BridgeProgramaTests
         EscribirConfig(Exe, "PuertoBridgeUSB", "2986", "PuertoImpresion", "2987", "TipoActualizacion", "0", "ModoInactivo", "false")
         Dim Firewall As String = Path.Combine(Path.GetDirectoryName(Exe), "firewall.txt")
         Environment.SetEnvironmentVariable("NETFW_PUERTOS_ABIERTOS", Firewall)
+        Environment.SetEnvironmentVariable("DISPLAY", Nothing)
         Dim Instalador As New InstalacionPersonalizada()
         Instalador.Context = New InstallContext()
         Dim Parametros() As String = {"AssemblyPath", Exe, "PuertoBridge", "3986", "PuertoImpresion", "3987",
