@@ -1,0 +1,155 @@
+Imports System.Collections.Concurrent
+Imports System.IO
+Imports System.Net
+Imports System.Security.Cryptography
+Imports WelmeVo.Common.TCP.Client
+Imports WelmeVo.Common.TCP.FormateadorMensajes
+Imports WelmeVo.Common.TCP.Server
+Imports Xunit
+
+' TCPServer (001, with 008, 009 and 004) and TCPClient (003) on the loopback.
+Public Class TCPTests
+    Implements IDisposable
+
+    Private Const SIN_CIFRAR As Integer = 0, TLS As Integer = 3
+    Private Const INICIO_FIN As Integer = 1, INICIO_LARGO As Integer = 2
+    Private Const ESPERA_MS As Integer = 10000
+
+    Private _Server As TCPServer
+    Private _Client As TCPClient
+    Private _IdEnServer As Integer = -1
+    Private ReadOnly _EnServer As New BlockingCollection(Of String)
+    Private ReadOnly _EnCliente As New BlockingCollection(Of String)
+    Private ReadOnly _EstadosCliente As New BlockingCollection(Of String)
+    Private ReadOnly _Pfx As String = Path.GetTempFileName()
+
+    Private Shared Function PuertoLibre() As Integer
+        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        PuertoLibre = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+    End Function
+
+    ' Builds a server on a free port and a client of the same kind, set up the same way.
+    Private Function Construir(Cifrado As Integer, MetaData As Integer) As Integer
+        Dim Puerto As Integer = PuertoLibre()
+        _Server = New TCPServer(Puerto, Cifrado, MetaData)
+        _Client = New TCPClient(Cifrado, MetaData)
+        For Each x As Object In New Object() {_Server, _Client}
+            If MetaData = INICIO_FIN Then x.SetMetaDataSeparadorInicioYFin(Chr(2), Chr(3)) Else x.SetMetaDataSeparadorInicioYLargo("#", 4)
+            If Cifrado <> SIN_CIFRAR Then x.SetCertificadoFromFilePFX(_Pfx)
+        Next
+        AddHandler _Server.evtLlegoMensajeDeCliente, Sub(Id, Ip, Msg, Cant)
+                                                          _IdEnServer = Id
+                                                          _EnServer.Add(Msg)
+                                                      End Sub
+        AddHandler _Client.evtLlegoMensajeDeServidor, Sub(Msg) _EnCliente.Add(Msg)
+        AddHandler _Client.evtCambioEstadoConexion_v001, Sub(Ip, Pto, Estado, Descripcion) _EstadosCliente.Add(Estado.ToString() & "|" & Pto & "|" & Descripcion)
+        _Server.IniciarServidor()
+        Return Puerto
+    End Function
+
+    Private Sub Conectar(Puerto As Integer)
+        _Client.DireccionIP = "127.0.0.1"
+        _Client.Puerto = Puerto
+        _Client.Conectar()
+        Assert.StartsWith("ConexionEstablecida|" & Puerto, EsperarEstado("ConexionEstablecida"))
+    End Sub
+
+    Private Function EsperarEstado(Prefijo As String) As String
+        Dim Estado As String = Nothing, Limite As Date = Now.AddMilliseconds(ESPERA_MS)
+        While Now < Limite AndAlso _EstadosCliente.TryTake(Estado, ESPERA_MS)
+            If Estado.StartsWith(Prefijo) Then Return Estado
+        End While
+        Return "ninguno"
+    End Function
+
+    Private Shared Function Tomar(Cola As BlockingCollection(Of String)) As String
+        Dim Msg As String = Nothing
+        Return If(Cola.TryTake(Msg, ESPERA_MS), Msg, "nada")
+    End Function
+
+    ' Two messages sent back to back may arrive in one read: the framing splits them.
+    Private Sub IntercambiarMensajes()
+        Assert.True(_Client.EnviarMensajeAlServidor("HOLA"))
+        Assert.True(_Client.EnviarMensajeAlServidor("SEGUNDO 2"))
+        Assert.Equal("HOLA", Tomar(_EnServer))
+        Assert.Equal("SEGUNDO 2", Tomar(_EnServer))
+        Assert.True(_Server.EnviarMensajeACliente(_IdEnServer, "RESPUESTA"))
+        Assert.Equal("RESPUESTA", Tomar(_EnCliente))
+    End Sub
+
+    <Theory>
+    <InlineData(INICIO_FIN)>
+    <InlineData(INICIO_LARGO)>
+    Public Sub IntercambianMensajesEnAmbosSentidos(MetaData As Integer)
+        Conectar(Construir(SIN_CIFRAR, MetaData))
+        IntercambiarMensajes()
+    End Sub
+
+    ' A message cut between two reads comes out whole on the second one.
+    <Theory>
+    <InlineData(INICIO_FIN)>
+    <InlineData(INICIO_LARGO)>
+    Public Sub FormateadorUneMensajePartido(MetaData As Integer)
+        Dim F As absFormateadorMensajes = If(MetaData = INICIO_FIN, New FMSeparaInicYSeparaFin(Chr(2), Chr(3)), New FMSeparaInicYLargo("#", 4))
+        Dim Datos As String = F.ParsingDatosAEnviar("UNO") & F.ParsingDatosAEnviar("DOS")
+        Assert.Equal({"UNO"}, F.UnParsingDatosRecibidos(Left(Datos, Len(Datos) - 2)))
+        Assert.Equal({"DOS"}, F.UnParsingDatosRecibidos(Right(Datos, 2)))
+    End Sub
+
+    <Fact>
+    Public Sub ServidorListaYCierraCliente()
+        Conectar(Construir(SIN_CIFRAR, INICIO_FIN))
+        _Client.EnviarMensajeAlServidor("X")
+        Tomar(_EnServer)
+        Dim Lista = _Server.ListaClientesConectados()
+        Assert.Single(Lista)
+        Assert.True(Lista(0).Conectado)
+        Assert.Equal("127.0.0.1", Lista(0).DireccionIP)
+        Assert.True(_Server.EstaConectadoCliente(Lista(0).IdConexion))
+
+        _Server.CerrarleConexionACliente(Lista(0).IdConexion)
+        Assert.StartsWith("ConexionCerrada", EsperarEstado("ConexionCerrada"))
+        Assert.False(_Server.ListaClientesConectados()(0).Conectado)
+        Assert.False(_Server.EstaConectadoCliente(Lista(0).IdConexion))
+    End Sub
+
+    ' The client tries the primary twice, 3 seconds apart, then goes to DireccionIP2/Puerto2.
+    <Fact>
+    Public Sub ClientePasaAlServidorDeContingencia()
+        Dim Puerto As Integer = Construir(SIN_CIFRAR, INICIO_FIN)
+        _Client.DireccionIP = "127.0.0.1"
+        _Client.Puerto = PuertoLibre()
+        _Client.DireccionIP2 = "127.0.0.1"
+        _Client.Puerto2 = Puerto
+        _Client.Conectar()
+        Assert.Equal("ConexionEstablecida|" & Puerto & "|CONTINGENCIA", EsperarEstado("ConexionEstablecida"))
+        Assert.Equal(Puerto, _Client.ConexionPuerto)
+        IntercambiarMensajes()
+    End Sub
+
+    ' TLS 1.0 (type 3) with a self-signed certificate made here with Mono.Security (Mono lacks
+    ' CertificateRequest) and saved as a PFX without password; the server asks the client for
+    ' the same certificate.
+    <Fact>
+    Public Sub IntercambioTLS()
+        Dim Rsa As New RSACryptoServiceProvider(2048)
+        Dim Cert As New Mono.Security.X509.X509CertificateBuilder(3) With {
+            .SerialNumber = {1, 2, 3}, .IssuerName = "CN=localhost", .SubjectName = "CN=localhost",
+            .NotBefore = Now.AddDays(-1), .NotAfter = Now.AddDays(1), .SubjectPublicKey = Rsa, .Hash = "SHA256"}
+        Dim Pfx As New Mono.Security.X509.PKCS12() With {.Password = ""}
+        Pfx.AddCertificate(New Mono.Security.X509.X509Certificate(Cert.Sign(Rsa)))
+        Pfx.AddPkcs8ShroudedKeyBag(Rsa)
+        File.WriteAllBytes(_Pfx, Pfx.GetBytes())
+        Conectar(Construir(TLS, INICIO_FIN))
+        IntercambiarMensajes()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If _Client IsNot Nothing Then _Client.Desconectar()
+        If _Server IsNot Nothing Then _Server.DetenerServidor()
+        File.Delete(_Pfx)
+    End Sub
+
+End Class
