@@ -268,10 +268,6 @@ Public Class Cifrado
         For I As Integer = 1 To Data.Length Step 8
             Dim sBloqueData8Bytes As String = Mid(Data, I, 8)
 
-            If Not _Padding = Paddings.Propietario Then
-                sBloqueData8Bytes = Helper.UnPaddString(sBloqueData8Bytes, Helper.HEXToASCII("FF"))
-            End If
-
             Bloques.Add(sBloqueData8Bytes)
         Next
 
