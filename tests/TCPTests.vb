@@ -87,12 +87,13 @@ Public Class TCPTests
         IntercambiarMensajes()
     End Sub
 
-    ' A message cut between two reads comes out whole on the second one.
+    ' The framing on the wire; a message cut between two reads comes out whole on the second.
     <Theory>
-    <InlineData(INICIO_FIN)>
-    <InlineData(INICIO_LARGO)>
-    Public Sub FormateadorUneMensajePartido(MetaData As Integer)
-        Dim F As absFormateadorMensajes = If(MetaData = INICIO_FIN, New FMSeparaInicYSeparaFin(Chr(2), Chr(3)), New FMSeparaInicYLargo("#", 4))
+    <InlineData(INICIO_FIN, "{UNO}")>
+    <InlineData(INICIO_LARGO, "#0003UNO")>
+    Public Sub FormateadorEnmarcaYUneMensajePartido(MetaData As Integer, Enmarcado As String)
+        Dim F As absFormateadorMensajes = If(MetaData = INICIO_FIN, New FMSeparaInicYSeparaFin("{", "}"), New FMSeparaInicYLargo("#", 4))
+        Assert.Equal(Enmarcado, F.ParsingDatosAEnviar("UNO"))
         Dim Datos As String = F.ParsingDatosAEnviar("UNO") & F.ParsingDatosAEnviar("DOS")
         Assert.Equal({"UNO"}, F.UnParsingDatosRecibidos(Left(Datos, Len(Datos) - 2)))
         Assert.Equal({"DOS"}, F.UnParsingDatosRecibidos(Right(Datos, 2)))
