@@ -25,14 +25,6 @@ End Class
 
 Public Class BridgeProgramaTests
 
-    Private Shared Function PuertoLibre() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
-    End Function
-
     Private Shared Function CopiarPrograma() As String
         Dim Carpeta As String = Path.Combine(Path.GetTempPath(), "bridge-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Carpeta)

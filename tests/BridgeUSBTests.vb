@@ -22,14 +22,6 @@ Public Class BridgeUSBTests
         Return Bridge
     End Function
 
-    Private Shared Function PuertoLibre() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
-    End Function
-
     <Fact>
     Public Sub BusquedaDeTerminal()
         Dim a = NuevoPOS("10", "20"), b = NuevoPOS("10", "21"), c = NuevoPOS("-1", "3")

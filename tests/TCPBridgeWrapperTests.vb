@@ -8,14 +8,6 @@ Imports Xunit
 
 Public Class TCPBridgeWrapperTests
 
-    Private Shared Function PuertoLibre() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
-    End Function
-
     Private Shared Function Pedir(Puerto As Integer, Mensaje As String) As String
         Using c As New TcpClient("127.0.0.1", Puerto)
             c.ReceiveTimeout = 20000

@@ -23,13 +23,6 @@ Public Class TCPTests
     Private ReadOnly _EstadosCliente As New BlockingCollection(Of String)
     Private ReadOnly _Pfx As String = Path.GetTempFileName()
 
-    Private Shared Function PuertoLibre() As Integer
-        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        PuertoLibre = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-    End Function
-
     ' Builds a server on a free port and a client of the same kind, set up the same way.
     Private Function Construir(Cifrado As Integer, MetaData As Integer) As Integer
         Dim Puerto As Integer = PuertoLibre()
