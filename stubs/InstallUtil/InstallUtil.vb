@@ -1,5 +1,5 @@
 ' Stand-in for Windows' InstallUtil.exe (not part of the product). Mono's installutil.exe runs an
-' assembly's installers (Install then Commit, or Uninstall with /u) but hands them no
+' assembly's installers (Install then Commit, or Uninstall with /uninstall) but hands them no
 ' InstallContext and takes no /name=value parameters, which InstalacionPersonalizada.Commit reads
 ' (AssemblyPath, PuertoBridge, PuertoImpresion, ActualizarManual, InstalarInactivo,
 ' InstalaDriverVerifone). This runs each [RunInstaller(True)] installer of PROGRAM the way Windows'
