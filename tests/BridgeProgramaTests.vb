@@ -59,11 +59,14 @@ Public Class BridgeProgramaTests
         Bridge.SetearConfiguracion(0, 5, 5, New List(Of Short), New List(Of String), "", 0, 1, 0, "", True, False, "040506", False, False, True)
         Dim Puerto As Integer = PuertoLibre()
         Dim Cnx As CnxRemotingBridgeUSB = CnxRemotingBridgeUSB.GetInstance()
+        Bridge.PuertoBridge = Puerto
         Cnx.SetPuerto(Puerto)
+        Cnx.SetBridgeUSBInstance(Bridge)
         Cnx.Iniciar()
         Bridge.Iniciar()
         Try
             Dim Cliente = CType(Activator.GetObject(GetType(IBridgeUSB), "tcp://127.0.0.1:" & Puerto & "/BridgeUSB"), IBridgeUSB)
+            Assert.Equal(Puerto, Cliente.PuertoBridge)
             Dim Tabla As DataTable = Cliente.ListaDePOSConectados()
             Assert.Equal(0, Tabla.Rows.Count)
             Assert.True(Tabla.Columns.Contains("NroSerie"))

@@ -11,7 +11,7 @@ Imports Xunit
 Public Class TCPTests
     Implements IDisposable
 
-    Private Const SIN_CIFRAR As Integer = 0, TLS As Integer = 3
+    Private Const SIN_CIFRAR As Integer = 0, TLS As Integer = 3, TLS12 As Integer = 5
     Private Const INICIO_FIN As Integer = 1, INICIO_LARGO As Integer = 2
     Private Const ESPERA_MS As Integer = 10000
 
@@ -123,11 +123,13 @@ Public Class TCPTests
         IntercambiarMensajes()
     End Sub
 
-    ' TLS 1.0 (type 3) with a self-signed certificate made here with Mono.Security (Mono lacks
-    ' CertificateRequest) and saved as a PFX without password; the server asks the client for
-    ' the same certificate.
-    <Fact>
-    Public Sub IntercambioTLS()
+    ' TLS 1.0 (type 3) and TLS 1.2 (type 5) with a self-signed certificate made here with
+    ' Mono.Security (Mono lacks CertificateRequest) and saved as a PFX without password; the
+    ' server asks the client for the same certificate.
+    <Theory>
+    <InlineData(TLS)>
+    <InlineData(TLS12)>
+    Public Sub IntercambioTLS(Tipo As Integer)
         Dim Rsa As New RSACryptoServiceProvider(2048)
         Dim Cert As New Mono.Security.X509.X509CertificateBuilder(3) With {
             .SerialNumber = {1, 2, 3}, .IssuerName = "CN=localhost", .SubjectName = "CN=localhost",
@@ -136,7 +138,7 @@ Public Class TCPTests
         Pfx.AddCertificate(New Mono.Security.X509.X509Certificate(Cert.Sign(Rsa)))
         Pfx.AddPkcs8ShroudedKeyBag(Rsa)
         File.WriteAllBytes(_Pfx, Pfx.GetBytes())
-        Conectar(Construir(TLS, INICIO_FIN))
+        Conectar(Construir(Tipo, INICIO_FIN))
         IntercambiarMensajes()
     End Sub
 

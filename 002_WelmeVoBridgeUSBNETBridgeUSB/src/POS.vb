@@ -414,7 +414,7 @@ Public Class POS
 
             Me.LoguearError(ex, "Error Imprimiendo: " & ex.Message)
 
-            Dim RespuestaAEnviarAlPOS As New MensajeComResultReenviarETHPOS(CodRetornoError, ex.Message.ToUpper, "", 1)
+            Dim RespuestaAEnviarAlPOS As New MensajeComResultImprimirPOS(CodRetornoError, ex.Message.ToUpper)
             EnviarleDatosAlPOS(RespuestaAEnviarAlPOS, True)
         End Try
     End Sub

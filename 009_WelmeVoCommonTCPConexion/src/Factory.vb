@@ -18,9 +18,9 @@ Public Class Factory
             Case 3
                 Return New ConexionSSL(ClienteTCP, FormateadorMensajes, Certificado, Authentication.SslProtocols.Tls, EsTCPServer)
             Case 4
-                Throw New System.Exception("TIPO DE ENCRIPTACION " & TipoDeEncriptacion & " NO IMPLEMENTADA")
+                Return New ConexionSSL(ClienteTCP, FormateadorMensajes, Certificado, Authentication.SslProtocols.Tls11, EsTCPServer)
             Case 5
-                Throw New System.Exception("TIPO DE ENCRIPTACION " & TipoDeEncriptacion & " NO IMPLEMENTADA")
+                Return New ConexionSSL(ClienteTCP, FormateadorMensajes, Certificado, Authentication.SslProtocols.Tls12, EsTCPServer)
             Case Else
                 Throw New System.Exception("TIPO DE ENCRIPTACION " & TipoDeEncriptacion & " NO IMPLEMENTADA")
         End Select

@@ -91,6 +91,7 @@ Class Bridge
             End If
             Me.ObjBridge.PuertoBridge = Puerto
             Me.CnxBrigeUSB.SetPuerto(Puerto)
+            Me.CnxBrigeUSB.SetBridgeUSBInstance(CType(Me.ObjBridge, BridgeUSBImp))
             Me.CnxBrigeUSB.Iniciar()
         Catch ex As System.Net.Sockets.SocketException
             log.Error("ERROR INICIANDO PUERTO EN ESCUCHA", ex)

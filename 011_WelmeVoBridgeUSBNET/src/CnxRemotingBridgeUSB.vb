@@ -7,8 +7,8 @@ Imports WelmeVo.BridgeUSB.NET.BridgeUSB
 
 ''' <summary>
 ''' .NET Remoting TCP channel through which point-of-sale software reaches the bridge at
-''' tcp://HOST:PUERTO/BridgeUSB (IBridgeUSB). BridgeUSBImp is served as a well-known singleton;
-''' the terminals it reaches live in POSController's single instance, shared with the bridge.
+''' tcp://HOST:PUERTO/BridgeUSB (IBridgeUSB): it publishes the BridgeUSBImp instance the bridge
+''' built, configured and linked to the bridge proxy.
 ''' A busy port makes Iniciar throw the SocketException that Bridge.ConstruirCnxBridge catches.
 ''' </summary>
 Public Class CnxRemotingBridgeUSB
@@ -18,10 +18,7 @@ Public Class CnxRemotingBridgeUSB
     Private Shared Instancia As CnxRemotingBridgeUSB
     Private Puerto As Integer
     Private Canal As TcpChannel
-
-    Private Sub New()
-        RemotingConfiguration.RegisterWellKnownServiceType(GetType(BridgeUSBImp), URI_OBJETO, WellKnownObjectMode.Singleton)
-    End Sub
+    Private ObjBridge As BridgeUSBImp
 
     Public Shared Function GetInstance() As CnxRemotingBridgeUSB
         If IsNothing(Instancia) Then
@@ -34,12 +31,20 @@ Public Class CnxRemotingBridgeUSB
         Me.Puerto = Puerto
     End Sub
 
+    Public Sub SetBridgeUSBInstance(ByVal Bridge As BridgeUSBImp)
+        Me.ObjBridge = Bridge
+    End Sub
+
     Public Sub Iniciar()
         Me.Canal = CrearCanal(URI_OBJETO, Me.Puerto)
         ChannelServices.RegisterChannel(Me.Canal, False)
+        RemotingServices.Marshal(Me.ObjBridge, URI_OBJETO)
     End Sub
 
     Public Sub Detener()
+        If Not IsNothing(Me.ObjBridge) Then
+            RemotingServices.Disconnect(Me.ObjBridge)
+        End If
         DetenerCanal(Me.Canal)
         Me.Canal = Nothing
     End Sub
