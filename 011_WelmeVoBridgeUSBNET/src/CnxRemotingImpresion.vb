@@ -1,22 +1,20 @@
-Imports System.Runtime.Remoting
-Imports System.Runtime.Remoting.Channels
-Imports System.Runtime.Remoting.Channels.Tcp
 Imports WelmeVo.BridgeUSB.NET.Impresion
 
 ''' <summary>
-''' .NET Remoting TCP channel through which point-of-sale software prints through the bridge at
+''' The channel through which point-of-sale software prints through the bridge at
 ''' tcp://HOST:PUERTO/Impresion (IImpresion): it publishes the ImpresionImp instance the bridge
-''' built, so a print job from outside raises the same evtImprimiendo. A busy port makes Iniciar
-''' throw the SocketException that Bridge.ConstruirCnxImpresion catches.
+''' built, so a print job from outside raises the same evtImprimiendo.
 ''' </summary>
 Public Class CnxRemotingImpresion
+    Inherits CnxRemoting
 
     Public Const URI_OBJETO As String = "Impresion"
 
     Private Shared Instancia As CnxRemotingImpresion
-    Private Puerto As Integer
-    Private Canal As TcpChannel
-    Private ObjImpresion As ImpresionImp
+
+    Private Sub New()
+        MyBase.New(URI_OBJETO)
+    End Sub
 
     Public Shared Function GetInstance() As CnxRemotingImpresion
         If IsNothing(Instancia) Then
@@ -25,26 +23,8 @@ Public Class CnxRemotingImpresion
         Return Instancia
     End Function
 
-    Public Sub SetPuerto(ByVal Puerto As Integer)
-        Me.Puerto = Puerto
-    End Sub
-
     Public Sub SetImpresionBridgeInstance(ByVal Impresion As ImpresionImp)
-        Me.ObjImpresion = Impresion
-    End Sub
-
-    Public Sub Iniciar()
-        Me.Canal = CnxRemotingBridgeUSB.CrearCanal(URI_OBJETO, Me.Puerto)
-        ChannelServices.RegisterChannel(Me.Canal, False)
-        RemotingServices.Marshal(Me.ObjImpresion, URI_OBJETO)
-    End Sub
-
-    Public Sub Detener()
-        If Not IsNothing(Me.ObjImpresion) Then
-            RemotingServices.Disconnect(Me.ObjImpresion)
-        End If
-        CnxRemotingBridgeUSB.DetenerCanal(Me.Canal)
-        Me.Canal = Nothing
+        Me.Objeto = Impresion
     End Sub
 
 End Class
