@@ -42,4 +42,24 @@ Public Class ColaAutomaticaTests
         Assert.Throws(Of Exception)(Sub() _Cola.AgregarElementoACola("d"))
     End Sub
 
+    ' A listener that throws, on a pool thread or on the worker, is reported as an error.
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub AvisaErrorDelOyente(DesactivarMultiThreading As Boolean)
+        Dim Cola As New ColaAutomatica()
+        Dim Errores As New List(Of String)
+        AddHandler Cola.evtElementoConsumidoDeCola, Sub(obj) Throw New InvalidOperationException("falla " & obj.ToString())
+        AddHandler Cola.evtOcurrioErrorEnCola, Sub(Mensaje) Errores.Add(Mensaje)
+        Cola.SetearConfiguracion("oyente", DesactivarMultiThreading, 5, 100)
+        Cola.Iniciar()
+        Cola.AgregarElementoACola(7)
+        Dim Limite As Date = Now.AddSeconds(5)
+        While Errores.Count = 0 AndAlso Now < Limite
+            Threading.Thread.Sleep(10)
+        End While
+        Cola.Detener()
+        Assert.Contains("falla 7", Assert.Single(Errores))
+    End Sub
+
 End Class

@@ -61,6 +61,11 @@ Public Class CryptographyTests
             Dim Cifrada As String = C.EncryptData(Texto, Clave, IV)
             Assert.Equal(Referencia(Algoritmo, Modo, Padding, Clave, IV, Texto), Cifrada)
             Assert.Equal(Texto, C.DecryptData(Cifrada, Clave, IV))
+            ' ECB takes no IV: an empty one gives the same result.
+            If Modo = Cifrado.Modos.ECB Then
+                Assert.Equal(Cifrada, C.EncryptData(Texto, Clave, ""))
+                Assert.Equal(Texto, C.DecryptData(Cifrada, Clave, ""))
+            End If
         Next
     End Sub
 
@@ -84,6 +89,9 @@ Public Class CryptographyTests
         Dim H As New Hashing(Funcion)
         Assert.Equal(Digest, H.HashData("abc"))
         Assert.Equal(HMAC, H.HMACData("what do ya want for nothing?", "Jefe"))
+        ' Keys or data that differ only in a non-ASCII letter (n with tilde, e with acute).
+        Assert.NotEqual(H.HMACData("dato", "clave" & ChrW(241)), H.HMACData("dato", "clave" & ChrW(233)))
+        Assert.NotEqual(H.HMACData("a" & ChrW(241) & "o", "Jefe"), H.HMACData("a" & ChrW(233) & "o", "Jefe"))
     End Sub
 
     Private Shared Function DER(Tag As Byte, Valor As Byte()) As Byte()

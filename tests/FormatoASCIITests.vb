@@ -43,7 +43,7 @@ Public Class FormatoASCIITests
         Assert.Equal("12C", F.DECToHEX(300))
         Assert.Equal("0", F.DECToHEX(0))
         Assert.Equal("000A", F.DECToHEX(10, 4))
-        Assert.Equal("12", F.DECToHEX(&H1234, 2))
+        Assert.Equal("34", F.DECToHEX(&H1234, 2))
     End Sub
 
     <Theory>

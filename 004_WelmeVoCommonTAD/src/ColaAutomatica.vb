@@ -164,7 +164,13 @@ Public Class ColaAutomatica
     End Sub
 
     Private Sub ConsumirElemento(ByVal arg As Object)
-        RaiseEvent evtElementoConsumidoDeCola(arg)
+        ' A listener's exception is reported through evtOcurrioErrorEnCola, so it neither ends
+        ' the process on a pool thread nor drops the item unnoticed on the worker thread.
+        Try
+            RaiseEvent evtElementoConsumidoDeCola(arg)
+        Catch ex As Exception
+            RaiseEvent evtOcurrioErrorEnCola("ERROR AL CONSUMIR ELEMENTO DE COLA " & _Descripcion & " | ERROR=" & ex.Message)
+        End Try
     End Sub
 
     Private Sub _TmrReiniciar_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _TmrReiniciar.Elapsed

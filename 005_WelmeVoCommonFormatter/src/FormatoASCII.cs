@@ -320,9 +320,9 @@ namespace WelmeVo.Common.Formatter
                 }
                 else
                 {
-                    // A longer result keeps its leftmost, most significant digits, so 0x1234 with
-                    // a width of 2 gives "12".
-                    Cadena = Strings.Mid(Cadena, 1, (int)nLenStr);
+                    // A longer result keeps its rightmost, least significant digits, so 0x1234
+                    // with a width of 2 gives "34", the value's low byte.
+                    Cadena = Strings.Right(Cadena, (int)nLenStr);
                 }
             }
 

@@ -48,7 +48,7 @@ Public Class Cifrado
     Public Function EncryptData(ByVal PlainData As String, ByVal PlainPassword As String, ByVal HexIV As String) As String
         Dim h As New Helper
         Dim EncryptedData As String = ""
-        Dim IV As Byte() = New Byte(7) {}
+        Dim IV As Byte() = New Byte(If(_Algoritmo = Algoritmos.AES128 OrElse _Algoritmo = Algoritmos.AES256, 15, 7)) {}
         If (Trim(HexIV) <> "") Then
             IV = h.HexStringToByteArray(HexIV)
         End If
@@ -62,14 +62,14 @@ Public Class Cifrado
             End If
             EncryptedData = h.ASCIIToHEX(EncryptedData)
         Catch ex As Exception
-            EncryptedData = ""
+            Throw
         End Try
         Return EncryptedData
     End Function
     Public Function DecryptData(ByVal HexData As String, ByVal PlainPassword As String, ByVal HexIV As String) As String
         Dim h As New Helper
         Dim DecryptedData As String = ""
-        Dim IV As Byte() = New Byte(7) {}
+        Dim IV As Byte() = New Byte(If(_Algoritmo = Algoritmos.AES128 OrElse _Algoritmo = Algoritmos.AES256, 15, 7)) {}
         If (Trim(HexIV) <> "") Then
             IV = h.HexStringToByteArray(HexIV)
         End If
@@ -83,26 +83,26 @@ Public Class Cifrado
                 DecryptedData = DecryptDataAES(HexData, PlainPassword, IV)
             End If
         Catch ex As Exception
-            DecryptedData = ""
+            Throw
         End Try
         Return DecryptedData
     End Function
 
     Private Sub VerificarLargoLlave(ByVal Password As String)
         If (_Algoritmo = Algoritmos.AES128) Then
-            If (Trim(Password).Length <> 16) Then
+            If (Len(Password) <> 16) Then
                 Throw New Exception("Largo de Password es invalido para AES128, debe ser 16")
             End If
         ElseIf (_Algoritmo = Algoritmos.AES256) Then
-            If (Trim(Password).Length <> 32) Then
+            If (Len(Password) <> 32) Then
                 Throw New Exception("Largo de Password es invalido para AES256, debe ser 32")
             End If
         ElseIf (_Algoritmo = Algoritmos.TDES_TripleLength) Then
-            If (Trim(Password).Length <> 24) Then
+            If (Len(Password) <> 24) Then
                 Throw New Exception("Largo de Password es invalido para 3DES Triple Length, debe ser 24")
             End If
         Else
-            If (Trim(Password).Length <> 16) Then
+            If (Len(Password) <> 16) Then
                 Throw New Exception("Largo de Password es invalido para 3DES DoubleLength, debe ser 16")
             End If
         End If
@@ -138,7 +138,7 @@ Public Class Cifrado
                 EncryptedData = EncryptData3DES_ECB(Data, Password, h)
             End If
         Catch ex As Exception
-            EncryptedData = ""
+            Throw
         End Try
         Return EncryptedData
     End Function
@@ -214,7 +214,7 @@ Public Class Cifrado
                 DecryptedData = h.UnPaddString(DecryptedData, h.HEXToASCII("FF"))
             End If
         Catch ex As Exception
-            DecryptedData = ""
+            Throw
         End Try
         Return DecryptedData
     End Function
@@ -297,7 +297,7 @@ Public Class Cifrado
             objCryptoStream.FlushFinalBlock()
             EncryptedData = Helper.GetStringFromBytes(objMemoryStream.ToArray)
         Catch ex As Exception
-            EncryptedData = ""
+            Throw
         End Try
         Return EncryptedData
     End Function
@@ -324,7 +324,7 @@ Public Class Cifrado
             objCryptoStream.FlushFinalBlock()
             DecryptedData = Helper.GetStringFromBytes(objMemoryStream.ToArray)
         Catch ex As Exception
-            DecryptedData = ""
+            Throw
         End Try
         Return DecryptedData
     End Function
@@ -351,7 +351,7 @@ Public Class Cifrado
             objCryptoStream.FlushFinalBlock()
             EncryptedData = Helper.GetStringFromBytes(objMemoryStream.ToArray)
         Catch ex As Exception
-            EncryptedData = ""
+            Throw
         End Try
         Return EncryptedData
     End Function
@@ -379,7 +379,7 @@ Public Class Cifrado
                 DecryptedData = Helper.UnPaddString(DecryptedData, Helper.HEXToASCII("FF"))
             End If
         Catch ex As Exception
-            DecryptedData = ""
+            Throw
         End Try
         Return DecryptedData
     End Function

@@ -39,14 +39,14 @@ Public Class Hashing
     ''' </summary>
     Public Function HMACData(ByVal PlainData As String, ByVal PlainPassword As String) As String
         Dim _Helper As New Helper()
-        ' ASCIIEncoding replaces every non-ASCII character with '?'. Keys or data that differ
-        ' only in such characters therefore give the same HMAC.
-        Dim Encoder As New System.Text.ASCIIEncoding()
+        ' UTF-8 keeps every character distinct, and ASCII text gives the same bytes as in ASCII.
+        Dim Encoder As New System.Text.UTF8Encoding()
         Select Case _FuncionHash
             Case FuncionesHash.MD5
 
                 Dim myhmacmd5 As New System.Security.Cryptography.HMACMD5(Encoder.GetBytes(PlainPassword))
                 Dim chMACData As Byte() = myhmacmd5.ComputeHash(Encoder.GetBytes(PlainData))
+                myhmacmd5.Dispose()
                 ' The bytes go to text via the ANSI code page and back to codes via Asc. With
                 ' a single-byte code page this yields two hex digits per byte, e.g. 16 bytes
                 ' give 32 characters.
@@ -54,18 +54,22 @@ Public Class Hashing
             Case FuncionesHash.SHA1
                 Dim myhmacsha1 As New System.Security.Cryptography.HMACSHA1(Encoder.GetBytes(PlainPassword))
                 Dim cHMACData As Byte() = myhmacsha1.ComputeHash(Encoder.GetBytes(PlainData))
+                myhmacsha1.Dispose()
                 Return (_Helper.ASCIIToHEX(_Helper.GetStringFromBytes(cHMACData)))
             Case FuncionesHash.SHA_256
                 Dim myhmacsha256 As New System.Security.Cryptography.HMACSHA256(Encoder.GetBytes(PlainPassword))
                 Dim cHMACData As Byte() = myhmacsha256.ComputeHash(Encoder.GetBytes(PlainData))
+                myhmacsha256.Dispose()
                 Return (_Helper.ASCIIToHEX(_Helper.GetStringFromBytes(cHMACData)))
             Case FuncionesHash.SHA_384
                 Dim myhmacsha384 As New System.Security.Cryptography.HMACSHA384(Encoder.GetBytes(PlainPassword))
                 Dim cHMACData As Byte() = myhmacsha384.ComputeHash(Encoder.GetBytes(PlainData))
+                myhmacsha384.Dispose()
                 Return (_Helper.ASCIIToHEX(_Helper.GetStringFromBytes(cHMACData)))
             Case FuncionesHash.SHA_512
                 Dim myhmacsha512 As New System.Security.Cryptography.HMACSHA512(Encoder.GetBytes(PlainPassword))
                 Dim cHMACData As Byte() = myhmacsha512.ComputeHash(Encoder.GetBytes(PlainData))
+                myhmacsha512.Dispose()
                 Return (_Helper.ASCIIToHEX(_Helper.GetStringFromBytes(cHMACData)))
             Case Else
                 Return ("")
@@ -108,6 +112,7 @@ Public Class Hashing
                     hash = New System.Security.Cryptography.SHA512Managed()
             End Select
             Dim aHash As Byte() = hash.ComputeHash(Data)
+            hash.Dispose()
             wReturn = aHash
             Return wReturn
         Catch ex As Exception
