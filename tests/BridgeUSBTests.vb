@@ -10,8 +10,8 @@ Public Class BridgeUSBTests
 
     Private Const BVERQC As String = "<INICMD>BVERQC<FINCMD><LRC>00006"
 
-    Private Shared Function NuevoPOS(ByVal Emp As String, ByVal Trm As String) As POS
-        Return New POS(9, 0, 10, 10, "", 0, 1, 0, "", True, False, "010203") With {.EmpCod = Emp, .TermCod = Trm}
+    Private Shared Function NuevoPOS(ByVal Emp As String, ByVal Trm As String, Optional ByVal Puerto As Integer = 9) As POS
+        Return New POS(Puerto, 0, 10, 10, "", 0, 1, 0, "", True, False, "010203") With {.EmpCod = Emp, .TermCod = Trm}
     End Function
 
     Private Shared Function NuevoBridge(ByVal Version As String, ByVal Inactivo As Boolean, ParamArray Terminales() As POS) As BridgeUSBImp
@@ -35,6 +35,33 @@ Public Class BridgeUSBTests
         Ctrl.ListarPOS.Remove(c)
         Assert.Equal("POS con EmpCod: 10 no encontrado!", Assert.ThrowsAny(Of Exception)(Function() Ctrl.ObtenerPOS("10", "")).Message)
         Assert.Contains("y TermCod: 1 no encontrado", Assert.ThrowsAny(Of Exception)(Function() Ctrl.ObtenerPOS("99", "1")).Message)
+    End Sub
+
+    <Fact>
+    Public Sub NegociaUnTerminalALaVez()
+        ' No port COM901/COM902 here: each Conectar fails and the handshake retries for 40 s.
+        Dim Intentos(1) As Integer
+        Dim a = NuevoPOS("1", "1", 901), b = NuevoPOS("1", "2", 902)
+        AddHandler a.ReiniciarBrigeComPOSController, Sub() Threading.Interlocked.Increment(Intentos(0))
+        AddHandler b.ReiniciarBrigeComPOSController, Sub() Threading.Interlocked.Increment(Intentos(1))
+        POSHandShake.GetInstance.Iniciar()
+        POSHandShake.GetInstance.AgregarPOSAColaDeNegociacion(a)
+        POSHandShake.GetInstance.AgregarPOSAColaDeNegociacion(b)
+        Dim Limite As Date = Now.AddSeconds(5)
+        While Intentos(0) = 0 AndAlso Now < Limite
+            Threading.Thread.Sleep(20)
+        End While
+        Threading.Thread.Sleep(1500)
+        Assert.True(Intentos(0) > 0)
+        Assert.Equal(0, Intentos(1))
+    End Sub
+
+    <Fact>
+    Public Sub RecepcionConPuertoCerradoNoLanza()
+        Dim Recibir = GetType(ComPOSController).GetMethod("RecibirDatos", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Using Puerto As New IO.Ports.SerialPort("COM7")
+            Recibir.Invoke(ComPOSController.GetInstance, New Object() {Puerto, EventArgs.Empty})
+        End Using
     End Sub
 
     <Fact>

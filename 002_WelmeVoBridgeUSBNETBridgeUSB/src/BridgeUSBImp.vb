@@ -248,7 +248,12 @@ Public Class BridgeUSBImp : Inherits MarshalByRefObject
         System.Threading.Thread.Sleep(1000)
 
 
-        IniciarInstalacionAplicacion(PuertoPOS, Fichero, Nombre)
+        Try
+            IniciarInstalacionAplicacion(PuertoPOS, Fichero, Nombre)
+        Catch
+            POSController.GetInstance.IniciarTrasActualizacion()
+            Throw
+        End Try
 
     End Sub
     Private Sub IniciarInstalacionAplicacion(puertoSerie As Short,
@@ -269,7 +274,7 @@ Public Class BridgeUSBImp : Inherits MarshalByRefObject
         Ejecutar.StartInfo.Arguments = parametros
         Ejecutar.StartInfo.UseShellExecute = False
         Ejecutar.StartInfo.CreateNoWindow = True
-        Ejecutar.StartInfo.RedirectStandardError = True
+        Ejecutar.StartInfo.RedirectStandardError = False
         Ejecutar.StartInfo.RedirectStandardOutput = True
 
         Ejecutar.Start()
@@ -306,6 +311,7 @@ Public Class BridgeUSBImp : Inherits MarshalByRefObject
             Console.WriteLine(Ejecutar.StandardOutput.ReadLine())
             System.Threading.Thread.Sleep(50)
         End While
+        Ejecutar.WaitForExit()
     End Sub
     Private Sub EsperarFin_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles EsperarFin.RunWorkerCompleted
         Dim CodigoRetorno As Integer = Ejecutar.ExitCode
@@ -347,9 +353,11 @@ Public Class BridgeUSBImp : Inherits MarshalByRefObject
             Tabla.Columns.Add("NroSerie")
             Tabla.Columns.Add("UltimoEstado")
 
-            For Each objPOS As POS In POSController.GetInstance.ListarPOS
-                Tabla.Rows.Add(objPOS.PuertoCom, objPOS.EmpCod, objPOS.TermCod, objPOS.Modelo, objPOS.NroSerie, Format(objPOS.UltTmstKeepAlive, "HH:mm:ss"))
-            Next
+            SyncLock POSController.GetInstance.ListarPOS
+                For Each objPOS As POS In POSController.GetInstance.ListarPOS
+                    Tabla.Rows.Add(objPOS.PuertoCom, objPOS.EmpCod, objPOS.TermCod, objPOS.Modelo, objPOS.NroSerie, Format(objPOS.UltTmstKeepAlive, "HH:mm:ss"))
+                Next
+            End SyncLock
 
             Return Tabla
 

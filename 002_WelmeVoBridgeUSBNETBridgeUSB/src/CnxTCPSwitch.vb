@@ -117,7 +117,7 @@ Friend Class CnxTCPSwitch
                 ' the difference reaches 31.
                 If DateDiff(DateInterval.Second, DBLTiempoInicio, Now) > _SegundosTimeoutMsg Then
                     _CnxTCP.Desconectar()
-                    LoguearTraza("Datos del Timeout: Segundos " & _SegundosTimeoutMsg & " segs., Direccion: " & _IP & ":" & _Puerto)
+                    LoguearTraza("Datos del Timeout: Segundos " & _SegundosTimeoutMsg & " segs., Direccion: " & ipDestinoUsado & ":" & PuertoDestinoUsado)
                     Throw New Exception("TIMEOUT DE RESPUESTA DE " & Trim(ipDestinoUsado).Trim.ToUpper & ":" & PuertoDestinoUsado & " AGOTADO!")
                 End If
                 Threading.Thread.Sleep(30)

@@ -257,7 +257,7 @@ Friend Class ComPOSController
                 strSerial = LeerTextoPuerto(sp)
                 Dim MarcaTiempo As Date = Now         'Guardamos la hora de inicio. Esto nos servirá para comprobar que no entramos en un bucle infinito
                 Dim PosInicioMensaje = strSerial.IndexOf(SEPARADOR_INICIO_MENSAJE)
-                Dim PosFinMensaje = strSerial.IndexOf(SEPARADOR_FIN_MENSAJE)
+                Dim PosFinMensaje = strSerial.IndexOf(SEPARADOR_FIN_MENSAJE, PosInicioMensaje + 1)
 
                 'Comprobamos que el mensaje esté completo
                 While PosFinMensaje < 0
@@ -268,13 +268,13 @@ Friend Class ComPOSController
                     End If
                     Thread.Sleep(10)                        'Les damos tiempo a que lleguen dades del puerto (10 milisegundos)
                     If sp.BytesToRead > 0 Then strSerial &= LeerTextoPuerto(sp)          ' Si hay bytes disponibles los leemos
-                    PosFinMensaje = strSerial.IndexOf(SEPARADOR_FIN_MENSAJE)
+                    PosFinMensaje = strSerial.IndexOf(SEPARADOR_FIN_MENSAJE, PosInicioMensaje + 1)
                 End While
 
-                ' Only the text between the first STX and the first ETX is kept; anything
-                ' before, after or in a second frame of the same read is discarded.
-                ' "xx<STX>ABC<ETX><STX>D" queues only "ABC", and an empty frame is never
-                ' queued.
+                ' Only the text between the first STX and the first ETX after it is kept;
+                ' anything before, after or in a second frame of the same read is discarded.
+                ' "xx<STX>ABC<ETX><STX>D" and "xx<ETX><STX>ABC<ETX>" queue only "ABC", and an
+                ' empty frame is never queued.
                 If (PosInicioMensaje >= 0) AndAlso (Not (PosFinMensaje < 0)) Then
                     StrMensaje = strSerial.Substring(PosInicioMensaje + 1, PosFinMensaje - PosInicioMensaje - 1)
                 End If
@@ -291,7 +291,7 @@ Friend Class ComPOSController
             End If
 
         Catch ex As Exception
-            Throw ex
+            LoguearError(ex, "*********** Error al recibir datos del Puerto serial ***************")
         End Try
 
     End Sub
@@ -343,12 +343,14 @@ Friend Class ComPOSController
     ''' The flag is cleared in Finally, so a handler that throws does not stop later ticks.
     ''' </summary>
     Private Sub tmrEnvioColaRecibido_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles tmrEnvioColaRecibido.Elapsed
-        If EnvioColaEnEjecucion Then
-            Exit Sub
-        End If
+        SyncLock ColaDatosRecibidos
+            If EnvioColaEnEjecucion Then
+                Exit Sub
+            End If
+            EnvioColaEnEjecucion = True
+        End SyncLock
 
         Try
-            EnvioColaEnEjecucion = True
             ConsumirMensajeDeCola()
         Catch ex As Exception
             Throw ex

@@ -182,6 +182,8 @@ Public Class POS
             ' The call blocks until the POS answers with RespuestaParaAPI or the timeout passes.
             ' The answer is read with ObtenerRespuestaDelPOS.
             Dim MsgAEnviarComPOS As New MensajeComEnvioDesdeAPI(strMensaje)
+            Me.RespondioParaAPI = False
+            Me.RenovarTimeoutAPI = False
             EnviarleDatosAlPOS(MsgAEnviarComPOS, True)
 
             Me.EsperarRespuestaParaAPI(Timeout)
@@ -201,6 +203,7 @@ Public Class POS
             Me.strRespuestaDelPOS = ""
 
             Dim MsgAEnviarComPOS As New MensajeComInicioPOS(_VersionBridge)
+            Me.RespondioInicio = False
             ' While in error state the start message is not sent, but EsperarRespuestaInicio still
             ' waits for a RespuestaInicioPOS from the terminal.
             If Not _posEnEstadoError = True Then
@@ -233,18 +236,16 @@ Public Class POS
     End Sub
 
     Private Sub EsperarRespuestaInicio()
-        Me.RespondioInicio = False
-
-        Dim TimeStart As Single = Timer
+        Dim TimeStart As Date = Now
         While (Me.RespondioInicio = False)
 
-            If (Timer - TimeStart) > Me._SegsTimeoutCnxPOS Then
+            If (Now - TimeStart).TotalSeconds > Me._SegsTimeoutCnxPOS Then
                 Throw New Exception("Tiempo de espera agotado para conexion con POS!")
             End If
 
             ' Thread.Sleep takes milliseconds, so this loop checks every 30 ms even though the
-            ' constant is named in seconds. The timeout itself is measured in seconds through
-            ' Timer.
+            ' constant is named in seconds. The timeout itself is measured in seconds from
+            ' TimeStart.
             Threading.Thread.Sleep(SEGUNDOS_TIMEOUT_RESPUESTA_POS)
         End While
 
@@ -256,13 +257,10 @@ Public Class POS
             Timeout = SEGUNDOS_TIMEOUT_RESPUESTA_POS
         End If
 
-        Me.RespondioParaAPI = False
-        Me.RenovarTimeoutAPI = False
-
-        Dim TimeStart As Single = Timer
+        Dim TimeStart As Date = Now
         While (Me.RespondioParaAPI = False)
 
-            If (Timer - TimeStart) > Timeout Then
+            If (Now - TimeStart).TotalSeconds > Timeout Then
                 Throw New Exception("Tiempo de espera agotado para conexion con POS!")
             End If
 
@@ -270,7 +268,7 @@ Public Class POS
             ' With Timeout 60 and a print request at second 50, the API waits up to another 60
             ' seconds.
             If (Me.RespondioParaAPI = False) And (Me.RenovarTimeoutAPI) Then
-                TimeStart = Timer
+                TimeStart = Now
                 Me.RenovarTimeoutAPI = False
             End If
 

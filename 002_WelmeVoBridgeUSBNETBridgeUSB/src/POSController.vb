@@ -189,10 +189,12 @@ Public Class POSController
         ' The list is copied and cleared before each POS is disconnected, so PosDesconectado
         ' handlers already see an empty ListarPOS.
         Dim ListaPosSeDesconectaron As New List(Of POS)
-        For Each objPos In ListaDePOS
-            ListaPosSeDesconectaron.Add(objPos)
-        Next
-        ListaDePOS.Clear()
+        SyncLock ListaDePOS
+            For Each objPos In ListaDePOS
+                ListaPosSeDesconectaron.Add(objPos)
+            Next
+            ListaDePOS.Clear()
+        End SyncLock
         For Each objPosDesconectada In ListaPosSeDesconectaron
             objPosDesconectada.Desconectar()
             RaiseEvent PosDesconectado(objPosDesconectada.EmpCod, objPosDesconectada.TermCod, objPosDesconectada.Modelo, objPosDesconectada.NroSerie)
@@ -216,13 +218,15 @@ Public Class POSController
     ''' every setter that calls it throw.
     ''' </summary>
     Private Sub POSActualizarImpresoraPorDefecto()
-        For Each objPos In ListaDePOS
-            objPos.ImpresoraPorDefecto = _ImpresoraPorDefecto
-            objPos.TipoImpresionDefecto = _TipoImpresoraPorDefecto
-            objPos.CantidadCopiasDefecto = _CantidadCopiasPorDefecto
-            objPos.MargenIzquierdoImpresora = _MargenIzquierdoImpresora
-            objPos.SaltoDeLineaImpresora = _SaltoDeLineaImpresora
-        Next
+        SyncLock ListaDePOS
+            For Each objPos In ListaDePOS
+                objPos.ImpresoraPorDefecto = _ImpresoraPorDefecto
+                objPos.TipoImpresionDefecto = _TipoImpresoraPorDefecto
+                objPos.CantidadCopiasDefecto = _CantidadCopiasPorDefecto
+                objPos.MargenIzquierdoImpresora = _MargenIzquierdoImpresora
+                objPos.SaltoDeLineaImpresora = _SaltoDeLineaImpresora
+            Next
+        End SyncLock
 
     End Sub
     Private Sub tmrActualizarListaPOS_Elapsed(sender As Object, e As ElapsedEventArgs) Handles tmrActualizarListaPOS.Elapsed
@@ -316,33 +320,35 @@ Public Class POSController
         ' An empty TermCod matches by EmpCod alone only when exactly one POS is connected.
         ' With more POS it falls through to the loop, where it matches only a POS whose
         ' TermCod is also empty. VB string "=" treats Nothing and "" as equal.
-        If String.IsNullOrEmpty(TermCod) And ListaDePOS.Count = 1 Then
-            'Buscar Pos Encontrado por Merchant Sólo si tiene un solo equipo conectado. Sólo en este caso el comercio es soportado. 
+        SyncLock ListaDePOS
+            If String.IsNullOrEmpty(TermCod) And ListaDePOS.Count = 1 Then
+                'Buscar Pos Encontrado por Merchant Sólo si tiene un solo equipo conectado. Sólo en este caso el comercio es soportado. 
 
-            POSByEmpCod = ListaDePOS.ElementAt(0)
-            If POSByEmpCod.EmpCod = EmpCod Then
-                Return POSByEmpCod
+                POSByEmpCod = ListaDePOS.ElementAt(0)
+                If POSByEmpCod.EmpCod = EmpCod Then
+                    Return POSByEmpCod
+                End If
             End If
-        End If
-        For Each objPos As POS In ListaDePOS
-            Dim LaEmpresaCorresponde As Boolean
-            Dim ElTerminalCorrespone As Boolean
-            Dim ElComercioDeConexionCorresponde As Boolean
-            Dim PosConComercioCodPermitido As Boolean
+            For Each objPos As POS In ListaDePOS
+                Dim LaEmpresaCorresponde As Boolean
+                Dim ElTerminalCorrespone As Boolean
+                Dim ElComercioDeConexionCorresponde As Boolean
+                Dim PosConComercioCodPermitido As Boolean
 
-            LaEmpresaCorresponde = (objPos.EmpCod = EmpCod)
-            ElTerminalCorrespone = (objPos.TermCod = TermCod)
+                LaEmpresaCorresponde = (objPos.EmpCod = EmpCod)
+                ElTerminalCorrespone = (objPos.TermCod = TermCod)
 
-            ' An EmpCod of "-1" matches the first POS whose EmpCod is also "-1", whatever its
-            ' TermCod. For example, ("-1", "7") returns a POS with EmpCod "-1" and TermCod
-            ' "3".
-            ElComercioDeConexionCorresponde = (EmpCod = "-1")
-            PosConComercioCodPermitido = LaEmpresaCorresponde And ElComercioDeConexionCorresponde
+                ' An EmpCod of "-1" matches the first POS whose EmpCod is also "-1", whatever its
+                ' TermCod. For example, ("-1", "7") returns a POS with EmpCod "-1" and TermCod
+                ' "3".
+                ElComercioDeConexionCorresponde = (EmpCod = "-1")
+                PosConComercioCodPermitido = LaEmpresaCorresponde And ElComercioDeConexionCorresponde
 
-            If (LaEmpresaCorresponde And ElTerminalCorrespone) Or PosConComercioCodPermitido Then
-                Return objPos
-            End If
-        Next
+                If (LaEmpresaCorresponde And ElTerminalCorrespone) Or PosConComercioCodPermitido Then
+                    Return objPos
+                End If
+            Next
+        End SyncLock
         Return Nothing
 
     End Function
@@ -399,10 +405,10 @@ Public Class POSController
 
             Dim scope As String = "root\cimv2"
             Dim path As String = Nothing
-            ' The LIKE pattern is a substring match, so port 1 builds "%COM1%", which also
-            ' matches captions holding COM10 to COM19. Only devices reporting
-            ' ConfigManagerErrorCode 0 are returned.
-            Dim select1 As String = "SELECT * FROM Win32_PnPEntity WHERE ClassGuid=""{4d36e978-e325-11ce-bfc1-08002be10318}"" AND Caption LIKE ""%COM" & puerto & "%"" AND ConfigManagerErrorCode = 0"
+            ' Port captions end in the port name in brackets, as in "USB Serial Port (COM1)", so
+            ' port 1 builds "%(COM1)%", which does not match COM10 to COM19. Only devices
+            ' reporting ConfigManagerErrorCode 0 are returned.
+            Dim select1 As String = "SELECT * FROM Win32_PnPEntity WHERE ClassGuid=""{4d36e978-e325-11ce-bfc1-08002be10318}"" AND Caption LIKE ""%(COM" & puerto & ")%"" AND ConfigManagerErrorCode = 0"
             Dim seldisp As New ManagementObjectSearcher(scope, select1)
             Dim disps As ManagementObjectCollection = seldisp.Get()
 
@@ -412,37 +418,36 @@ Public Class POSController
                         For Each disp As String In _ListaNombresDispositivos
                             ' Each name is tried against DeviceID, Caption, Description, Name,
                             ' Service and Manufacturer in that order, and the first hit
-                            ' accepts the port. A property that is null makes ToString throw,
-                            ' and the catch below then skips the remaining properties for this
-                            ' name and moves on to the next name.
+                            ' accepts the port. A property that is null reads as empty, so
+                            ' the remaining properties are still tried.
                             Try
-                                stringMO = queryObj("DeviceID").ToString
+                                stringMO = Convert.ToString(queryObj("DeviceID"))
                                 If stringMO.Trim.ToLower.Contains(disp.Trim.ToLower) Then
                                     LoguarDispositivoAEncuestar(queryObj, disp)
                                     Return True
                                 End If
 
-                                stringMO = queryObj("Caption").ToString
+                                stringMO = Convert.ToString(queryObj("Caption"))
                                 If stringMO.Trim.ToLower.Contains(disp.Trim.ToLower) Then
                                     LoguarDispositivoAEncuestar(queryObj, disp)
                                     Return True
                                 End If
-                                stringMO = queryObj("Description").ToString
+                                stringMO = Convert.ToString(queryObj("Description"))
                                 If stringMO.Trim.ToLower.Contains(disp.Trim.ToLower) Then
                                     LoguarDispositivoAEncuestar(queryObj, disp)
                                     Return True
                                 End If
-                                stringMO = queryObj("Name").ToString
+                                stringMO = Convert.ToString(queryObj("Name"))
                                 If stringMO.Trim.ToLower.Contains(disp.Trim.ToLower) Then
                                     LoguarDispositivoAEncuestar(queryObj, disp)
                                     Return True
                                 End If
-                                stringMO = queryObj("Service").ToString
+                                stringMO = Convert.ToString(queryObj("Service"))
                                 If stringMO.Trim.ToLower.Contains(disp.Trim.ToLower) Then
                                     LoguarDispositivoAEncuestar(queryObj, disp)
                                     Return True
                                 End If
-                                stringMO = queryObj("Manufacturer").ToString
+                                stringMO = Convert.ToString(queryObj("Manufacturer"))
                                 If stringMO.Trim.ToLower.Contains(disp.Trim.ToLower) Then
                                     LoguarDispositivoAEncuestar(queryObj, disp)
                                     Return True
@@ -490,8 +495,10 @@ Public Class POSController
         ' another port, is disconnected and replaced. No PosDesconectado is raised for it.
         ' BuscarPOS rules apply here too, so an empty TermCod with one POS connected replaces
         ' that POS by EmpCod.
-        EliminarPosSiYaExiste(objPos.EmpCod, objPos.TermCod)
-        ListaDePOS.Add(objPos)
+        SyncLock ListaDePOS
+            EliminarPosSiYaExiste(objPos.EmpCod, objPos.TermCod)
+            ListaDePOS.Add(objPos)
+        End SyncLock
         RaiseEvent PosConectado(objPos.EmpCod, objPos.TermCod, objPos.Modelo, objPos.NroSerie)
     End Sub
 
@@ -512,7 +519,9 @@ Public Class POSController
         Dim PosBuscado As POS
         PosBuscado = ObtenerPOSEnPuerto(Puerto)
         If Not IsNothing(PosBuscado) Then
-            ListaDePOS.Remove(PosBuscado)
+            SyncLock ListaDePOS
+                ListaDePOS.Remove(PosBuscado)
+            End SyncLock
             RemoveHandler PosBuscado.POSConectado, AddressOf POSFueConectado
             ' Here PosDesconectado is raised before Desconectar, while Detener raises it
             ' after.
@@ -525,11 +534,13 @@ Public Class POSController
     End Sub
 
     Private Function ObtenerPOSEnPuerto(ByVal Puerto As Short) As POS
-        For Each objPos In ListaDePOS
-            If objPos.PuertoCom = Puerto Then
-                Return objPos
-            End If
-        Next
+        SyncLock ListaDePOS
+            For Each objPos In ListaDePOS
+                If objPos.PuertoCom = Puerto Then
+                    Return objPos
+                End If
+            Next
+        End SyncLock
         Return Nothing
     End Function
 

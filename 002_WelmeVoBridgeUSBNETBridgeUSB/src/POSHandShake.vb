@@ -43,36 +43,42 @@ Public Class POSHandShake
     End Sub
 
     Public Sub AgregarPOSAColaDeNegociacion(ByVal objPos As POS)
-        ' Si ya esta en la cola, no la agrega.
-        For Each PosAux In ListaDePOSNegociacion
-            ' Duplicates are matched by COM port, not by object, so a new POS object for the same
-            ' port is not queued.
-            If PosAux.PuertoCom = objPos.PuertoCom Then
-                Exit Sub
-            End If
-        Next
+        SyncLock ListaDePOSNegociacion
+            ' Si ya esta en la cola, no la agrega.
+            For Each PosAux In ListaDePOSNegociacion
+                ' Duplicates are matched by COM port, not by object, so a new POS object for the same
+                ' port is not queued.
+                If PosAux.PuertoCom = objPos.PuertoCom Then
+                    Exit Sub
+                End If
+            Next
 
-        ' Si ya se esta negociando, reinicia el tiempo.
-        For Each POSEnNegociacion As POS In ListaDePOSEnNegociacion
-            If POSEnNegociacion.PuertoCom = objPos.PuertoCom Then
-                ' Restarting Inicio extends the retry loop of the terminal now negotiating, since
-                ' each retry measures the 40-second limit from Inicio. A request at second 39
-                ' gives it about 40 seconds more.
-                Inicio = Now
-                Exit Sub
-            End If
-        Next
+            ' Si ya se esta negociando, reinicia el tiempo.
+            SyncLock ListaDePOSEnNegociacion
+                For Each POSEnNegociacion As POS In ListaDePOSEnNegociacion
+                    If POSEnNegociacion.PuertoCom = objPos.PuertoCom Then
+                        ' Restarting Inicio extends the retry loop of the terminal now negotiating, since
+                        ' each retry measures the 40-second limit from Inicio. A request at second 39
+                        ' gives it about 40 seconds more.
+                        Inicio = Now
+                        Exit Sub
+                    End If
+                Next
+            End SyncLock
 
-        ListaDePOSNegociacion.Add(objPos)
+            ListaDePOSNegociacion.Add(objPos)
+        End SyncLock
     End Sub
 
     Private Sub ConsumirListaDeNegociacionConHard() Handles tmrNegociacion.Elapsed
         ' El Timer se dispara cada 500 milisegundos pero esto puede tardar mas, por lo que el Timer vuelve a ejecutar esta misma rutina.
-        If TmrNegociacionEjec Then
-            Exit Sub
-        Else
-            TmrNegociacionEjec = True
-        End If
+        SyncLock ListaDePOSNegociacion
+            If TmrNegociacionEjec Then
+                Exit Sub
+            Else
+                TmrNegociacionEjec = True
+            End If
+        End SyncLock
 
         Try
             ' Recorre una lista de negociación y va consultando a las POS ubicadas por componente.
@@ -85,7 +91,6 @@ Public Class POSHandShake
                 ' With an empty queue this removes Nothing, which finds no match and leaves the
                 ' list unchanged.
                 ListaDePOSNegociacion.Remove(POSDeLaCola)               ' Lo removemos de la cola y lo hacemos de adentro del SyncLok.
-                TmrNegociacionEjec = False
             End SyncLock
 
             If Not IsNothing(POSDeLaCola) Then
