@@ -193,15 +193,31 @@ Public Class ActualizacionTests
         ab.Save(Programa & ".exe")
     End Sub
 
-    Private Shared Sub Lanzar(app As String)
+    Private Shared Sub Lanzar(app As String, Optional arranca As Boolean = True)
         File.Delete(Path.Combine(app, "arrancado.txt"))
         Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(app, "WelmeVo.BridgeUSB.NET.Launcher.exe") & """") With {.UseShellExecute = False}
         psi.EnvironmentVariables.Remove("DISPLAY")
         Using p As Process = Process.Start(psi)
             If Not p.WaitForExit(30000) Then p.Kill()
-            Assert.Equal(0, p.ExitCode)
+            Assert.Equal(arranca, p.ExitCode = 0)
         End Using
-        Assert.True(Esperar(Function() File.Exists(Path.Combine(app, "arrancado.txt"))))
+        If arranca Then Assert.True(Esperar(Function() File.Exists(Path.Combine(app, "arrancado.txt"))))
+    End Sub
+
+    ''' <summary>NAME_VVVVVV.zip whose nuevo.txt unpacks and whose second entry's data is broken.</summary>
+    Private Shared Sub CrearVersionRota(carpeta As String, version As String)
+        Dim zip As String = Path.Combine(carpeta, Programa & "_" & version & ".zip")
+        Dim inicio As Long
+        Using zs As New ZipOutputStream(File.Create(zip))
+            zs.PutNextEntry(New ZipEntry("nuevo.txt"))
+            zs.Write(System.Text.Encoding.ASCII.GetBytes(version), 0, version.Length)
+            zs.PutNextEntry(New ZipEntry("otro.txt"))
+            inicio = zs.Position
+            zs.Write(New Byte(99) {}, 0, 100)
+        End Using
+        Dim bytes As Byte() = File.ReadAllBytes(zip)
+        bytes(CInt(inicio)) = &HFF
+        File.WriteAllBytes(zip, bytes)
     End Sub
 
     <Fact>
@@ -216,7 +232,8 @@ Public Class ActualizacionTests
         File.Copy(GetType(CifradoRSA).Assembly.Location, Path.Combine(app, "WelmeVo.Common.Cryptography.dll"), True)
         File.Copy(Publica, Path.Combine(app, "clave.pem"))
         CrearBridge(app)
-        File.WriteAllText(Path.Combine(app, Programa & ".exe.config"),
+        Dim config As String = Path.Combine(app, Programa & ".exe.config")
+        File.WriteAllText(config,
             "<configuration><appSettings><add key=""TipoActualizacion"" value=""1""/><add key=""ArchivoClavePublica"" value=""clave.pem""/></appSettings></configuration>")
 
         Dim descargas As String = Path.Combine(ProgramData, "TransactBridgeActualizaciones")
@@ -238,6 +255,26 @@ Public Class ActualizacionTests
             Assert.False(File.Exists(zip))
             Assert.False(File.Exists(Path.ChangeExtension(zip, ".sgn")))
             Assert.False(Directory.Exists(Path.Combine(descargas, "backup")))
+
+            ' A zip not named NAME_VVVVVV.zip is left alone and the bridge starts.
+            File.WriteAllText(Path.Combine(descargas, Programa & ".zip"), "")
+            Lanzar(app)
+
+            ' Without the update type in the config the signature is still checked.
+            File.WriteAllText(config, "<configuration><appSettings><add key=""ArchivoClavePublica"" value=""clave.pem""/></appSettings></configuration>")
+            zip = CrearVersion(descargas, "040007", True)
+            Lanzar(app)
+            Assert.Equal("040006", File.ReadAllText(Path.Combine(app, "nuevo.txt")))
+            Assert.True(File.Exists(zip))
+
+            ' Type 0 takes unsigned zips, but one that fails partway through unpacking installs nothing.
+            File.WriteAllText(config, "<configuration><appSettings><add key=""TipoActualizacion"" value=""0""/></appSettings></configuration>")
+            CrearVersionRota(descargas, "040007")
+            Lanzar(app, False)
+            Assert.Equal("040006", File.ReadAllText(Path.Combine(app, "nuevo.txt")))
+            CrearVersion(descargas, "040007", True)
+            Lanzar(app)
+            Assert.Equal("040007", File.ReadAllText(Path.Combine(app, "nuevo.txt")))
         Finally
             Directory.Delete(descargas, True)
         End Try

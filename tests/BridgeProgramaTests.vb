@@ -148,6 +148,8 @@ Public Class BridgeProgramaTests
         Assert.Equal("2988", Valor(Exe, "PuertoApiJava"))
         Assert.Equal("False", Valor(Exe, "UsaApiJava"))
         Assert.Equal("true", Valor(Exe, "ModoRecuperacionAnteErrores"))
+        ' A missing update type reads as signed updates (1).
+        Assert.Equal(1, CInt(Programa.Llamar("ObtenerTipoActualizacion")))
         ' Empty keys with no default read as empty or zero.
         Assert.Equal(0, CInt(Programa.Llamar("ObtenerMargenIzquierdoImpresora")))
         Assert.Equal("", CStr(Programa.Llamar("ObtenerComandoDeCorteImpresora")))

@@ -101,14 +101,20 @@ Module Main
         'Verify any other zip than selectedZipFile are not in the backup
         Dim verName As String
         Dim verNameFile As String
+        Dim verSelected As String = versionActualBridge
         For Each item As FileInfo In folders
             verName = item.FullName.Remove(item.FullName.IndexOf(".zip"))
             verNameFile = verName.Substring(verName.IndexOf("_") + 1)
+            'A zip not named NAME_VVVVVV.zip is not an update: it is left alone
+            If verNameFile.Length <> 6 OrElse Not IsNumeric(verNameFile) Then
+                Continue For
+            End If
             If CompararVersion(verNameFile, versionActualBridge) <= 0 Then
                 My.Computer.FileSystem.DeleteFile(item.FullName)
-                Return
-            Else
+                Continue For
+            ElseIf CompararVersion(verNameFile, verSelected) > 0 Then
                 selectedZipFileInfo = item
+                verSelected = verNameFile
             End If
         Next
 
@@ -300,26 +306,29 @@ Module Main
 
                 Dim buffer As Byte() = New Byte(4095) {}
                 ' 4K is optimum
-                Dim zipStream As Stream = zf.GetInputStream(zipEntry)
+                Using zipStream As Stream = zf.GetInputStream(zipEntry)
 
-                ' Manipulate the output filename here as desired.
-                Dim fullZipToPath As [String] = Path.GetFullPath(Path.Combine(outFolder, entryFileName))
-                If Not fullZipToPath.StartsWith(carpetaBase, StringComparison.OrdinalIgnoreCase) Then
-                    Continue For ' Ignore entries outside the output folder
-                End If
-                Dim directoryName As [String] = Path.GetDirectoryName(fullZipToPath)
-                If directoryName.Length > 0 Then
-                    Directory.CreateDirectory(directoryName)
+                    ' Manipulate the output filename here as desired.
+                    Dim fullZipToPath As [String] = Path.GetFullPath(Path.Combine(outFolder, entryFileName))
+                    If Not fullZipToPath.StartsWith(carpetaBase, StringComparison.OrdinalIgnoreCase) Then
+                        Continue For ' Ignore entries outside the output folder
+                    End If
+                    Dim directoryName As [String] = Path.GetDirectoryName(fullZipToPath)
+                    If directoryName.Length > 0 Then
+                        Directory.CreateDirectory(directoryName)
 
-                    ' Unzip file in buffered chunks. This is just as fast as unpacking
-                    ' to a buffer then copying it in the normal way but without using
-                    ' up memory we don't need.
-                    Using streamWriter As FileStream = File.Create(fullZipToPath)
-                        StreamUtils.Copy(zipStream, streamWriter, buffer)
-                    End Using
-                End If
+                        ' Unzip file in buffered chunks. This is just as fast as unpacking
+                        ' to a buffer then copying it in the normal way but without using
+                        ' up memory we don't need.
+                        Using streamWriter As FileStream = File.Create(fullZipToPath)
+                            StreamUtils.Copy(zipStream, streamWriter, buffer)
+                        End Using
+                    End If
+                End Using
             Next
         Catch ex As Exception
+            'The caller must not install what was left half extracted
+            Throw
         Finally
             If Not IsNothing(zf) Then
                 zf.IsStreamOwner = True
@@ -366,13 +375,15 @@ Module Main
         Dim doc As XmlDocument = New XmlDocument()
         doc.XmlResolver = Nothing
         ' Open the configuration schema
-        Dim fs As System.IO.FileStream = New System.IO.FileStream(getConfigFileBridgePath(), IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-        Dim sr As System.IO.StreamReader = New System.IO.StreamReader(fs)
-        ' Load the config schema into the XmlDocument
-        doc.Load(sr)
-        ' Close down the StreamReader, we're all done with it
-        sr.Close()
-        fs.Close()
+        Using fs As System.IO.FileStream = New System.IO.FileStream(getConfigFileBridgePath(), IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+            Using sr As System.IO.StreamReader = New System.IO.StreamReader(fs)
+                ' Load the config schema into the XmlDocument
+                doc.Load(sr)
+                ' Close down the StreamReader, we're all done with it
+                sr.Close()
+                fs.Close()
+            End Using
+        End Using
         Return doc
     End Function
 
@@ -401,7 +412,8 @@ Module Main
 
     Friend Function ObtenerTipoActualizacion() As Integer
         Dim tipoActualizacion As String = ObtenerConfig("TipoActualizacion")
-        Return IIf(Not String.IsNullOrEmpty(tipoActualizacion) AndAlso tipoActualizacion.Trim.Equals("1"), 1, 0)
+        'Only an explicit 0 skips the signature check; a missing key or an unreadable config verifies it
+        Return IIf(tipoActualizacion.Trim.Equals("0"), 0, 1)
     End Function
 
     Friend Function ObtenerArchivoClavePublica() As String

@@ -541,6 +541,7 @@ Class Bridge
                         Dim Dialog As New Form() With {.TopMost = True}
                         Dim respuesta As DialogResult = MessageBox.Show(Dialog, "Transact USB Bridge ha descargado actualizaciones disponibles." & vbCrLf & "¿Desea aplicarlas?", _
                                                                         "Actualización de Bridge", MessageBoxButtons.OKCancel, MessageBoxIcon.Question)
+                        Dialog.Dispose()
 
                         If respuesta = Windows.Forms.DialogResult.OK Then
                             Me.actualizacion.SetAplicarAhora(True)
@@ -565,6 +566,7 @@ Class Bridge
                         Dim Dialog As New Form() With {.TopMost = True}
                         Dim respuesta As DialogResult = MessageBox.Show(Dialog, "Transact USB Bridge ha descargado actualizaciones disponibles. No se ha detectado una hora válida para aplicarlas." & vbCrLf & "¿Desea aplicarlas ahora?", _
                                                                         "Actualización de Bridge", MessageBoxButtons.OKCancel, MessageBoxIcon.Question)
+                        Dialog.Dispose()
                         If respuesta = Windows.Forms.DialogResult.OK Then
                             Me.actualizacion.SetAplicarAhora(True)
                         Else

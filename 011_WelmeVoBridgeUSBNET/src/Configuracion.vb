@@ -36,11 +36,13 @@ Public Class Configuracion
         doc.XmlResolver = Nothing
         ' FileShare.Read admits other readers, but the open fails while another handle holds the
         ' file for writing. ObtenerConfig then returns an empty string.
-        Dim fsReadXml As System.IO.FileStream = New System.IO.FileStream(getConfigFilePath, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
-        Dim srReadFile As System.IO.StreamReader = New System.IO.StreamReader(fsReadXml)
-        doc.Load(srReadFile)
-        srReadFile.Close()
-        fsReadXml.Close()
+        Using fsReadXml As System.IO.FileStream = New System.IO.FileStream(getConfigFilePath, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
+            Using srReadFile As System.IO.StreamReader = New System.IO.StreamReader(fsReadXml)
+                doc.Load(srReadFile)
+                srReadFile.Close()
+                fsReadXml.Close()
+            End Using
+        End Using
         Return doc
     End Function
 
@@ -597,9 +599,9 @@ Public Class Configuracion
 
     Friend Shared Function ObtenerTipoActualizacion() As Integer
         Dim TipoActualizacion As String = ObtenerConfig("TipoActualizacion")
-        ' Only the exact text "1", after trimming, gives 1. Anything else, including "2" or an
-        ' absent key, gives 0.
-        Return IIf(Not String.IsNullOrEmpty(TipoActualizacion) AndAlso TipoActualizacion.Trim().Equals("1"), CInt(1), CInt(0))
+        ' Only the exact text "0", after trimming, gives 0 (unsigned updates). Anything else,
+        ' including an absent key or an unreadable file, gives 1, so the signature is checked.
+        Return IIf(TipoActualizacion.Trim().Equals("0"), CInt(0), CInt(1))
 
     End Function
     ''' <summary>

@@ -103,7 +103,9 @@ Imports Microsoft.Win32
                         Directory.CreateDirectory(RutaCarpetaEnLocalApp)
                     End If
                     AsignarPermisosACarpeta(RutaCarpetaEnLocalApp)
-                    AsignarPermisosACarpeta(CarpetaInstalacion)
+                    ' The program folder, whose launcher the Run key starts for every user, is only
+                    ' read and run by users, never written.
+                    AsignarPermisosACarpeta(CarpetaInstalacion, FileSystemRights.ReadAndExecute)
                 Catch ex As Exception
                     Throw New Exception("No se pudieron asignar permisos a los directorios: " & vbCrLf & CarpetaInstalacion & vbCrLf & RutaCarpetaEnLocalApp & vbCrLf & "Compruebe que existan y que tengan permisos suficientes")
                 End Try
@@ -198,7 +200,7 @@ Imports Microsoft.Win32
         End Try
     End Sub
 
-    Private Function AsignarPermisosACarpeta(ByVal dir As String) As Boolean
+    Private Function AsignarPermisosACarpeta(ByVal dir As String, Optional ByVal derechos As FileSystemRights = FileSystemRights.FullControl) As Boolean
 
         Dim dInfo As New DirectoryInfo(dir)
         Dim Segur As DirectorySecurity
@@ -207,7 +209,7 @@ Imports Microsoft.Win32
         Dim sidUsuarios As New SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, Nothing)
 
         Segur = dInfo.GetAccessControl
-        regla = New FileSystemAccessRule(sidUsuarios, FileSystemRights.FullControl, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow)
+        regla = New FileSystemAccessRule(sidUsuarios, derechos, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.NoPropagateInherit, AccessControlType.Allow)
 
         Dim fue_modificada As Boolean
         Segur.ModifyAccessRule(AccessControlModification.Add, regla, fue_modificada)

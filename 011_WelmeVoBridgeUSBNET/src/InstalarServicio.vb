@@ -79,12 +79,14 @@ Public Class InstalarServicio
                 ' Nothing for load order group, dependencies and account means no group, no
                 ' dependencies and the LocalSystem account. The service starts automatically at
                 ' boot and runs in its own process.
-                If CreateService(hSCManager, svcName, svcDispName, SERVICE_ALL_ACCESS, SERVICE_WIN32_OWN_PROCESS, SERVICE_AUTO_START, SERVICE_ERROR_NORMAL, svcPath, Nothing, 0, Nothing, Nothing, Nothing).ToInt64() = 0 Then
+                Dim hService As IntPtr = CreateService(hSCManager, svcName, svcDispName, SERVICE_ALL_ACCESS, SERVICE_WIN32_OWN_PROCESS, SERVICE_AUTO_START, SERVICE_ERROR_NORMAL, svcPath, Nothing, 0, Nothing, Nothing, Nothing)
+                If hService.ToInt64() = 0 Then
                     ' The manager handle is closed on every return path once it has been opened.
                     CloseServiceHandle(hSCManager)
                     svcError = "Error al Crear Servicio"
                     Return False
                 End If
+                CloseServiceHandle(hService)
                 CloseServiceHandle(hSCManager)
                 Return True
             End If
@@ -113,6 +115,7 @@ Public Class InstalarServicio
                 Dim hService As IntPtr = OpenService(hSCManager, svcName, DELETE)
                 If hService.ToInt64() <> 0 Then
                     Dim resultado As Integer = DeleteService(hService)
+                    CloseServiceHandle(hService)
                     ' A nonzero result means success. Windows only marks the service for deletion,
                     ' and it disappears after every open handle to it is closed.
                     If resultado <> 0 Then

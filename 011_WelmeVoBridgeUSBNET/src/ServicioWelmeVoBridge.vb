@@ -5,6 +5,8 @@ Public Class ServicioWelmeVoBridge
 
     Public Sub New()
         InitializeComponent()
+        ' Without it the service control manager never calls OnShutdown.
+        Me.CanShutdown = True
     End Sub
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
@@ -82,11 +84,12 @@ Public Class ServicioWelmeVoBridge
         ' Failures here, such as an unregistered source or missing rights, are swallowed so they
         ' cannot replace the startup exception being rethrown.
         Try
-            Dim objVisorDeEventos As New System.Diagnostics.EventLog()
-            ' Writing under this source needs the source to be registered already, or rights to
-            ' create it.
-            objVisorDeEventos.Source = NombreAplicacion
-            objVisorDeEventos.WriteEntry(ErrorMsj, EventLogEntryType.Error)
+            Using objVisorDeEventos As New System.Diagnostics.EventLog()
+                ' Writing under this source needs the source to be registered already, or rights to
+                ' create it.
+                objVisorDeEventos.Source = NombreAplicacion
+                objVisorDeEventos.WriteEntry(ErrorMsj, EventLogEntryType.Error)
+            End Using
         Catch ex As Exception
 
         End Try

@@ -80,7 +80,7 @@ Partial Class frmConfiguracionGeneral
         '
         Me.txtUrlBuscarActualizacion.Location = New System.Drawing.Point(143, 15)
         Me.txtUrlBuscarActualizacion.Margin = New System.Windows.Forms.Padding(2)
-        Me.txtUrlBuscarActualizacion.MaxLength = 2
+        Me.txtUrlBuscarActualizacion.MaxLength = 32767
         Me.txtUrlBuscarActualizacion.Name = "txtUrlBuscarActualizacion"
         Me.txtUrlBuscarActualizacion.Size = New System.Drawing.Size(471, 20)
         Me.txtUrlBuscarActualizacion.TabIndex = 18
@@ -159,7 +159,7 @@ Partial Class frmConfiguracionGeneral
         '
         Me.txtUrlDescargarActualizacion.Location = New System.Drawing.Point(143, 52)
         Me.txtUrlDescargarActualizacion.Margin = New System.Windows.Forms.Padding(2)
-        Me.txtUrlDescargarActualizacion.MaxLength = 2
+        Me.txtUrlDescargarActualizacion.MaxLength = 32767
         Me.txtUrlDescargarActualizacion.Name = "txtUrlDescargarActualizacion"
         Me.txtUrlDescargarActualizacion.Size = New System.Drawing.Size(471, 20)
         Me.txtUrlDescargarActualizacion.TabIndex = 26
@@ -177,7 +177,7 @@ Partial Class frmConfiguracionGeneral
         '
         Me.txtUrlConfirmacionActualizacion.Location = New System.Drawing.Point(143, 89)
         Me.txtUrlConfirmacionActualizacion.Margin = New System.Windows.Forms.Padding(2)
-        Me.txtUrlConfirmacionActualizacion.MaxLength = 2
+        Me.txtUrlConfirmacionActualizacion.MaxLength = 32767
         Me.txtUrlConfirmacionActualizacion.Name = "txtUrlConfirmacionActualizacion"
         Me.txtUrlConfirmacionActualizacion.Size = New System.Drawing.Size(471, 20)
         Me.txtUrlConfirmacionActualizacion.TabIndex = 26
@@ -246,7 +246,7 @@ Partial Class frmConfiguracionGeneral
         '
         Me.txtBridgeNombrePrograma.Location = New System.Drawing.Point(143, 250)
         Me.txtBridgeNombrePrograma.Margin = New System.Windows.Forms.Padding(2)
-        Me.txtBridgeNombrePrograma.MaxLength = 2
+        Me.txtBridgeNombrePrograma.MaxLength = 32767
         Me.txtBridgeNombrePrograma.Name = "txtBridgeNombrePrograma"
         Me.txtBridgeNombrePrograma.Size = New System.Drawing.Size(208, 20)
         Me.txtBridgeNombrePrograma.TabIndex = 40
@@ -264,7 +264,7 @@ Partial Class frmConfiguracionGeneral
         '
         Me.txtLauncherNombrePrograma.Location = New System.Drawing.Point(143, 284)
         Me.txtLauncherNombrePrograma.Margin = New System.Windows.Forms.Padding(2)
-        Me.txtLauncherNombrePrograma.MaxLength = 2
+        Me.txtLauncherNombrePrograma.MaxLength = 32767
         Me.txtLauncherNombrePrograma.Name = "txtLauncherNombrePrograma"
         Me.txtLauncherNombrePrograma.Size = New System.Drawing.Size(208, 20)
         Me.txtLauncherNombrePrograma.TabIndex = 42
@@ -291,7 +291,7 @@ Partial Class frmConfiguracionGeneral
         '
         Me.txtDirectorioDescarga.Location = New System.Drawing.Point(546, 283)
         Me.txtDirectorioDescarga.Margin = New System.Windows.Forms.Padding(2)
-        Me.txtDirectorioDescarga.MaxLength = 2
+        Me.txtDirectorioDescarga.MaxLength = 32767
         Me.txtDirectorioDescarga.Name = "txtDirectorioDescarga"
         Me.txtDirectorioDescarga.Size = New System.Drawing.Size(72, 20)
         Me.txtDirectorioDescarga.TabIndex = 46
@@ -361,7 +361,7 @@ Partial Class frmConfiguracionGeneral
         '
         Me.txtHoraAplicarActualizacion.Location = New System.Drawing.Point(143, 345)
         Me.txtHoraAplicarActualizacion.Margin = New System.Windows.Forms.Padding(2)
-        Me.txtHoraAplicarActualizacion.MaxLength = 2
+        Me.txtHoraAplicarActualizacion.MaxLength = 32767
         Me.txtHoraAplicarActualizacion.Name = "txtHoraAplicarActualizacion"
         Me.txtHoraAplicarActualizacion.Size = New System.Drawing.Size(208, 20)
         Me.txtHoraAplicarActualizacion.TabIndex = 53
@@ -409,7 +409,7 @@ Partial Class frmConfiguracionGeneral
         '
         Me.txtBridgeProxyDireccion.Location = New System.Drawing.Point(518, 216)
         Me.txtBridgeProxyDireccion.Margin = New System.Windows.Forms.Padding(2)
-        Me.txtBridgeProxyDireccion.MaxLength = 2
+        Me.txtBridgeProxyDireccion.MaxLength = 32767
         Me.txtBridgeProxyDireccion.Name = "txtBridgeProxyDireccion"
         Me.txtBridgeProxyDireccion.Size = New System.Drawing.Size(99, 20)
         Me.txtBridgeProxyDireccion.TabIndex = 62
@@ -468,7 +468,7 @@ Partial Class frmConfiguracionGeneral
         '
         Me.txtPuertoApiJava.Location = New System.Drawing.Point(546, 426)
         Me.txtPuertoApiJava.Margin = New System.Windows.Forms.Padding(2)
-        Me.txtPuertoApiJava.MaxLength = 2
+        Me.txtPuertoApiJava.MaxLength = 32767
         Me.txtPuertoApiJava.Name = "txtPuertoApiJava"
         Me.txtPuertoApiJava.Size = New System.Drawing.Size(72, 20)
         Me.txtPuertoApiJava.TabIndex = 68

@@ -52,12 +52,12 @@ Public Class frmConfiguracionGeneral
         Configuracion.GuardarPuertoBridgeProxy(txtBridgeProxyPuerto.Text, "")
         Configuracion.GuardarDirectorioDescarga(txtDirectorioDescarga.Text, "")
         Configuracion.GuardarHoraAplicarActualizacion(txtHoraAplicarActualizacion.Text, "")
-        ' Seconds go back to milliseconds, e.g. 5 becomes 5000. The text must parse as a whole
-        ' number, and anything above 2147483 seconds overflows Integer. Either failure throws into
-        ' BtnGuardar_Click.
-        Configuracion.GuardarMiliSegundosLauncherDelay(Integer.Parse(txtLauncherDemora.Text) * 1000, "")
+        ' Seconds go back to milliseconds, e.g. 5 becomes 5000 and the 0.5 loaded from 500 ms
+        ' becomes 500 again. Text that is not a number, or anything above 2147483 seconds, throws
+        ' into BtnGuardar_Click.
+        Configuracion.GuardarMiliSegundosLauncherDelay(CInt(Decimal.Parse(txtLauncherDemora.Text) * 1000), "")
         Configuracion.GuardarLauncherPrograma(txtLauncherNombrePrograma.Text, "")
-        Configuracion.GuardarMiliSegundosReEncuesta(Integer.Parse(txtMilisegReencuestaBridge.Text) * 1000, "")
+        Configuracion.GuardarMiliSegundosReEncuesta(CInt(Decimal.Parse(txtMilisegReencuestaBridge.Text) * 1000), "")
         Configuracion.GuardarPuertoBridgeUSB(txtPuertoBridge.Text, "")
         Configuracion.GuardarPuertoImpresion(txtPuertoImpresion.Text, "")
         Configuracion.GuardarSegsTimeoutCnxPOS(txtTOConexionPOS.Text, "")
@@ -154,7 +154,7 @@ Public Class frmConfiguracionGeneral
 
     ''' <summary>
     ''' Settings are saved one at a time, so an exception partway leaves the earlier ones written.
-    ''' Any failure closes the window without a restart.
+    ''' Any failure is shown to the user and closes the window without a restart.
     ''' </summary>
     Private Sub BtnGuardar_Click(sender As Object, e As EventArgs) Handles btnGuardar.Click
         Try
@@ -164,6 +164,7 @@ Public Class frmConfiguracionGeneral
             ' after GuardarConfiguracion to pick up the new values.
             Reiniciar()
         Catch ex As Exception
+            MsgBox("No se pudo guardar la configuración o reiniciar:" + vbCrLf + ex.Message, MsgBoxStyle.Critical)
             Close()
         End Try
     End Sub

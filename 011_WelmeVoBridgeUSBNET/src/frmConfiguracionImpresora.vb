@@ -151,7 +151,8 @@ Public Class frmConfiguracionImpresora
         End If
 
         Dim item = DirectCast(Me.cmbTipoImpresora.SelectedItem, TipoImpresoraItem)
-        Dim intTipoImpresora As Integer = CInt(item.IdTipoImpresora)
+        ' With no model selected (a stored type outside the list), the stored type is kept.
+        Dim intTipoImpresora As Integer = If(item Is Nothing, Configuracion.ObtenerTipoImpresoraPorDefecto(), item.IdTipoImpresora)
         Dim intCantidadDeCopias As Integer = 1
         ' The Decimal Value converts implicitly to Integer.
         intCantidadDeCopias = Me.spinCantidadCopias.Value

@@ -85,8 +85,10 @@ Public Class ImpresionImp
             Exit Sub
         End If
 
-        'Tipo de impresora
-        TipoImpresora = TipoImpresoraPorDefecto
+        'Tipo de impresora: the caller's type, or the default one when none (0) is given
+        If (TipoImpresora <= 0) Then
+            TipoImpresora = TipoImpresoraPorDefecto
+        End If
 
         'Cantidad de copias
         If (Copias <= 0) Then
