@@ -151,6 +151,9 @@ Public Class TCPServer
 
         Catch ex As Exception
             LoguearErrorDeServidor("ERROR EN SERVIDOR AL ACEPTAR CONEXION ENTRANTE | ERROR=" & ex.Message & " | " & ex.GetBaseException.Message)
+            ' Without a listener (e.g. the port is in use) the server is stopped again, so a
+            ' later IniciarServidor retries.
+            DetenerServidor()
         End Try
 
     End Sub
@@ -378,7 +381,7 @@ Public Class TCPServer
 
     ''' <summary>
     ''' Runs on the request queue's consumer. The configuration is validated per connection, so
-    ''' a missing formatter or certificate rejects every incoming connection and logs an error
+    ''' a missing formatter or certificate closes every incoming connection and logs an error
     ''' for each.
     ''' </summary>
     Private Sub ProcesarSolicitudDeConexion(ByVal ClienteTCP As TcpClient) Handles _ColaSolicitudesConexion.evtElementoConsumidoDeCola
@@ -401,6 +404,7 @@ Public Class TCPServer
 
         Catch ex As Exception
             LoguearErrorDeServidor("ERROR EN SERVIDOR AL PROCESAR CONEXION ENTRANTE | ERROR=" & ex.Message)
+            ClienteTCP.Close()
         End Try
 
     End Sub

@@ -305,11 +305,11 @@ Public Class TCPClient
 
     Private Sub ConectarCliente()
         If IsNothing(_ClienteTCP) OrElse IsNothing(_ClienteTCP.Client) OrElse (Not _ClienteTCP.Connected) Then
+            ' A connect thread still running goes on with the connect; only a new one is started.
             If IsNothing(_ThConectar) OrElse _ThConectar.ThreadState <> ThreadState.Running Then
                 _ThConectar = New Thread(AddressOf ConectarSocket)
+                _ThConectar.Start()
             End If
-
-            _ThConectar.Start()
         End If
     End Sub
 
@@ -360,7 +360,12 @@ Public Class TCPClient
                                     ' Each successful connect replaces the connection object,
                                     ' and WithEvents moves the handlers onto the new one.
                                     _ConexionServidor = New Conexion.Factory().ConstruirConexion(_ClienteTCP, formateador, _TipoEncriptacion, _Certificado, False)
-                                    _ConexionServidor.IniciarConexion(0)
+                                    ' After a Desconectar made during the connect the connection is
+                                    ' not started, and its socket is closed below.
+                                    SyncLock _LockDetener
+                                        If _DetenidoPorElUsuario Then Exit For
+                                        _ConexionServidor.IniciarConexion(0)
+                                    End SyncLock
                                     ' This is called again after the connection object is
                                     ' built, so queue settings passed earlier through
                                     ' SetearConfiguracion are applied to each new connection.
@@ -381,7 +386,7 @@ Public Class TCPClient
                     RaiseEvent evtOcurrioError("ERROR AL CONECTAR SOCKET | ERROR=" + ex.Message + " | " + ex.GetBaseException.Message)
 
                 Finally
-                    'Si no se creó una conexion, se cerró la misma o hubo algún error. Dejo el proceso de reconexión automática abierto, por ende no hay más que hacer!    
+                    'Si no se creó una conexion, se cerró la misma o hubo algún error. Dejo el proceso de reconexión automática abierto; el socket que no llegó a ser conexión se cierra.
                     Try
                         ' Any exception from the start message or from event handlers is
                         ' swallowed here, so the connection stays up even if the start message
@@ -402,6 +407,7 @@ Public Class TCPClient
                             ' on the primary.
                             _IntentoConexion += 1
                             If _IntentoConexion > 3 Then _IntentoConexion = 1
+                            If Not IsNothing(_ClienteTCP) AndAlso EstadoConexion = ITransActTCPClient.EstadoClienteConectado.ConexionCerrada Then _ClienteTCP.Close()
                             NotificarEstadoConexion(ITransActTCPClient.EstadoClienteConectado.ConexionCerrada)
                         End If
                     Catch ex As Exception
@@ -468,7 +474,7 @@ Public Class TCPClient
             ' then the text after the closing tag. For example, "ABC<BCD2>1234</BCD2>XYZ"
             ' becomes Chr(&H12) & Chr(&H34) & "ABC" & "XYZ".
             Msg = ASCIItoBCD(Stamp, 2, False) + Left(Msg, Ini1) + Msg.Substring(Fin1 + 7, Len(Msg) - (Fin1 + 7))
-            ObtenerMsgInicioFormateado(Msg)
+            Msg = ObtenerMsgInicioFormateado(Msg)
         End If
 
         Return Msg
@@ -477,9 +483,9 @@ Public Class TCPClient
 
     Private Function ConectarIPAddress(IPDireccion As IPAddress, IPPuerto As Integer) As Boolean
         Dim Conexion As Boolean = False
+        Dim TmpClient As New Sockets.TcpClient
         Try
             Dim IpServer As New IPEndPoint(IPDireccion, IPPuerto)
-            Dim TmpClient As New Sockets.TcpClient
             TmpClient.Connect(IpServer)
             If TmpClient.Connected Then
                 _ClienteTCP = TmpClient
@@ -487,6 +493,7 @@ Public Class TCPClient
             End If
 
         Catch ex As Exception
+            TmpClient.Close()
             RaiseEvent evtOcurrioError("ERROR AL CONECTAR A IP DEL SERVIDOR | ERROR=" + ex.Message)
         End Try
 
@@ -500,7 +507,7 @@ Public Class TCPClient
             ' Sending is refused while stopped. Holding the lock means Desconectar cannot
             ' close the connection halfway through a send.
             If _DetenidoPorElUsuario Then Throw New Exception("NO SE PUEDE ENVIAR MENSAJE EN CLIENTE DETENIDO")
-            Enviado = _ConexionServidor.EnviarMensaje(Mensaje)
+            If Not IsNothing(_ConexionServidor) Then Enviado = _ConexionServidor.EnviarMensaje(Mensaje)
         End SyncLock
 
         Return Enviado

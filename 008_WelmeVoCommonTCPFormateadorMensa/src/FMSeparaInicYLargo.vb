@@ -50,7 +50,8 @@ Public Class FMSeparaInicYLargo
             End If
             If Len(strDatos) < LargoCabecera OrElse Len(strDatos) < LargoCabecera + Largo Then
                 If _CantPartesAcumuladasHastaAhora = CANTIDAD_MAXIMA_PARTES_MENSAJE Then
-                    Throw New Exception("LLEGARON (" + CStr(_CantPartesAcumuladasHastaAhora) + ") MENSAJES INCOMPLETOS, SE DESCARTARAN " _
+                    _CantPartesAcumuladasHastaAhora = 0
+                    Throw New Exception("LLEGARON (" + CStr(CANTIDAD_MAXIMA_PARTES_MENSAJE) + ") MENSAJES INCOMPLETOS, SE DESCARTARAN " _
                                         + "PORQUE SUPERA EL MAXIMO (" + CStr(CANTIDAD_MAXIMA_PARTES_MENSAJE) + " PARTES)")
                 End If
                 _CantPartesAcumuladasHastaAhora += 1
@@ -58,6 +59,7 @@ Public Class FMSeparaInicYLargo
                 Return list
             End If
             list.Add(Mid(strDatos, LargoCabecera + 1, Largo))
+            _CantPartesAcumuladasHastaAhora = 0
             strDatos = Mid(strDatos, LargoCabecera + Largo + 1)
         End While
 

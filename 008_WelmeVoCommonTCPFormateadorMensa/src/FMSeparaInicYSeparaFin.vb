@@ -68,18 +68,20 @@ Public Class FMSeparaInicYSeparaFin
 
 
         Dim str() As String = {_SeparadorFinMensaje + _SeparadorInicioMensaje}
-        ' RemoveEmptyEntries drops the empty pieces left by the added leading end and trailing
-        ' start separators, so an empty payload like "<>" yields no message.
-        Dim arr() As String = strDatos.Split(str, StringSplitOptions.RemoveEmptyEntries)
+        ' Empty pieces are kept, so data that ends right after a start separator ("<a><") has an
+        ' empty last piece for the message still to come. Empty pieces are never added, so an
+        ' empty payload like "<>" yields no message.
+        Dim arr() As String = strDatos.Split(str, StringSplitOptions.None)
 
         Dim contEncontrados As Integer = 1
         For Each s As String In arr
             If contEncontrados = arr.Count And flagEsMensajePartido Then
-                ' The fourth partial receive in a row throws. The count resets only when data ends
-                ' with the end separator. Messages already collected in this call are lost with
-                ' the exception.
+                ' The fourth partial receive of one message throws. The count resets when data ends
+                ' with the end separator, when a message is completed and when it throws, so only
+                ' a receive that completes no message can throw.
                 If Me._CantPartesAcumuladasHastaAhora = absFormateadorMensajes.CANTIDAD_MAXIMA_PARTES_MENSAJE Then
-                    Throw New Exception("LLEGARON (" + CStr(_CantPartesAcumuladasHastaAhora) + ") MENSAJES " _
+                    Me._CantPartesAcumuladasHastaAhora = 0
+                    Throw New Exception("LLEGARON (" + CStr(absFormateadorMensajes.CANTIDAD_MAXIMA_PARTES_MENSAJE) + ") MENSAJES " _
                                         + "SIN CARACTER DE FIN, SE DESCARTARAN PORQUE SUPERA EL MAXIMO (" _
                                         + CStr(absFormateadorMensajes.CANTIDAD_MAXIMA_PARTES_MENSAJE) + " PARTES) DE PARTES " _
                                         + "PERMITIDAS")
@@ -92,7 +94,10 @@ Public Class FMSeparaInicYSeparaFin
                 End If
             End If
             'miro si llegue al ultimo encontrado y el mensaje está partido
-            If s <> "" Then list.Add(s)
+            If s <> "" Then
+                list.Add(s)
+                Me._CantPartesAcumuladasHastaAhora = 0
+            End If
             contEncontrados += 1
         Next
 

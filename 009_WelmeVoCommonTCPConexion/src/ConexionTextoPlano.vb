@@ -117,6 +117,8 @@ Public Class ConexionTextoPlano
                 End SyncLock
 
             Catch
+                ' With no read pending the connection could not hear its peer, so it is closed.
+                If Not _Detenido Then Desconectar()
             End Try
         End SyncLock
 

@@ -12,9 +12,10 @@ Public Class Factory
             Case 0
                 Return New ConexionTextoPlano(ClienteTCP, FormateadorMensajes)
             Case 1
-                Return New ConexionSSL(ClienteTCP, FormateadorMensajes, Certificado, Authentication.SslProtocols.Ssl2, EsTCPServer)
+                ' SSL 2.0 and 3.0 are broken: types 1 and 2 take the system's default protocols (TLS).
+                Return New ConexionSSL(ClienteTCP, FormateadorMensajes, Certificado, Authentication.SslProtocols.None, EsTCPServer)
             Case 2
-                Return New ConexionSSL(ClienteTCP, FormateadorMensajes, Certificado, Authentication.SslProtocols.Ssl3, EsTCPServer)
+                Return New ConexionSSL(ClienteTCP, FormateadorMensajes, Certificado, Authentication.SslProtocols.None, EsTCPServer)
             Case 3
                 Return New ConexionSSL(ClienteTCP, FormateadorMensajes, Certificado, Authentication.SslProtocols.Tls, EsTCPServer)
             Case 4

@@ -255,8 +255,9 @@ Public Class CertificadoSSL
                                     ByVal chain As Security.Cryptography.X509Certificates.X509Chain,
                                     ByVal sslPolicyErrors__1 As System.Net.Security.SslPolicyErrors) As Boolean
 
-        'llgando aqui se acepta por default el certificado
-        Return True
+        ' Only a certificate without policy errors is accepted: a trusted chain, in date and,
+        ' on the client side, issued to the host name it authenticates (SSL_TARGETHOST).
+        Return sslPolicyErrors__1 = SslPolicyErrors.None
 
     End Function
 End Class
