@@ -52,6 +52,7 @@ Public Class BridgeUSBTests
             Threading.Thread.Sleep(20)
         End While
         Threading.Thread.Sleep(1500)
+        POSHandShake.GetInstance.Detener()
         Assert.True(Intentos(0) > 0)
         Assert.Equal(0, Intentos(1))
     End Sub
