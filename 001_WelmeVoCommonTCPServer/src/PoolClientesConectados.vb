@@ -272,7 +272,12 @@ Friend Class PoolClientesConectados
                     ' The state and error handlers are attached only after ConexionEstablecida is
                     ' raised, so that event reaches listeners once, from here. Handlers run while
                     ' both locks are held.
-                    RaiseEvent evtClienteConectado_CambioEstado(objCli.IdConexion, objCli.DireccionIp, ITransActTCPServer.EstadoClienteConectado.ConexionEstablecida)
+                    ' A listener that throws is logged, and the client still gets its handlers.
+                    Try
+                        RaiseEvent evtClienteConectado_CambioEstado(objCli.IdConexion, objCli.DireccionIp, ITransActTCPServer.EstadoClienteConectado.ConexionEstablecida)
+                    Catch exOyente As Exception
+                        LoguearErrorDePoolDeClientes("ERROR EN OYENTE DE CLIENTE CONECTADO | IDCONEXION=" & objCli.IdConexion & " | ERROR=" & exOyente.Message)
+                    End Try
                     AddHandler objCli.evtCambioEstadoConexion, AddressOf ClienteConectadoCambioEstadoConexion
                     AddHandler objCli.evtOcurrioError, AddressOf OcurrioError
                 Catch ex As Exception
