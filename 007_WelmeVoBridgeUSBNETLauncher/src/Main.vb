@@ -379,9 +379,6 @@ Module Main
             Using sr As System.IO.StreamReader = New System.IO.StreamReader(fs)
                 ' Load the config schema into the XmlDocument
                 doc.Load(sr)
-                ' Close down the StreamReader, we're all done with it
-                sr.Close()
-                fs.Close()
             End Using
         End Using
         Return doc

@@ -39,8 +39,6 @@ Public Class Configuracion
         Using fsReadXml As System.IO.FileStream = New System.IO.FileStream(getConfigFilePath, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
             Using srReadFile As System.IO.StreamReader = New System.IO.StreamReader(fsReadXml)
                 doc.Load(srReadFile)
-                srReadFile.Close()
-                fsReadXml.Close()
             End Using
         End Using
         Return doc
