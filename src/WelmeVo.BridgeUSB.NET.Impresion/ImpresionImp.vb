@@ -129,27 +129,27 @@ Public Class ImpresionImp
     Private Sub ImprimirVoucher(ByVal TipoImpresora As Integer, ByVal NomImpresora As String, ByVal DisVoucher As String)
 
         Dim lineas As List(Of String) = _Helper.ObtenerLineasImpresion(DisVoucher)
-        Dim tikc As ITickeadora = ConstruirTickeadora(TipoImpresora, _Helper.CalcularAnchoLineaTicket(lineas), MargenIzquierdo, ComandoDeCorte, SaltoDeLinea)
+        Dim tickeadora As ITickeadora = ConstruirTickeadora(TipoImpresora, _Helper.CalcularAnchoLineaTicket(lineas), MargenIzquierdo, ComandoDeCorte, SaltoDeLinea)
         Dim numeroFuente As Integer
 
         numeroFuente = 0
 
         ' An unknown printer type produces no ticket and no error.
-        If IsNothing(tikc) Then
+        If IsNothing(tickeadora) Then
             Exit Sub
         End If
 
-        tikc.Inicializar(NomImpresora)
+        tickeadora.Inicializar(NomImpresora)
 
         'Construir ticket
         For Each linea In lineas
 
             If _Helper.EsCortePapel(linea) Then
-                tikc.CortarPapel()
+                tickeadora.CortarPapel()
             ElseIf _Helper.EsLogo(linea) Then
-                tikc.ImprimirImagen(_Helper.ConstruirImagen)
+                tickeadora.ImprimirImagen(_Helper.ConstruirImagen)
             ElseIf _Helper.EsCodBarras(linea) Or _Helper.EsCodQR(linea) Then
-                tikc.ImprimirCodBarras(_Helper.ConstruirCodBarras(linea))
+                tickeadora.ImprimirCodBarras(_Helper.ConstruirCodBarras(linea))
             ElseIf _Helper.EsCambioFuente(linea) Then
                 ' Each font-change line flips between font 0 and font 1, and the choice stays in
                 ' effect for the lines that follow until the next marker.
@@ -160,20 +160,20 @@ Public Class ImpresionImp
                 End If
             Else
                 For Each texto In _Helper.ConstruirLineaConModificadores(linea, numeroFuente)
-                    tikc.ImprimirTexto(texto)
+                    tickeadora.ImprimirTexto(texto)
                 Next
             End If
 
             ' A line feed follows every line, including cut, logo and bar code lines.
-            tikc.SaltarLinea(1)
+            tickeadora.SaltarLinea(1)
 
         Next
 
         'Corte papel
-        tikc.CortarPapel()
+        tickeadora.CortarPapel()
 
         'Fin
-        tikc.Terminar()
+        tickeadora.Terminar()
 
     End Sub
 
