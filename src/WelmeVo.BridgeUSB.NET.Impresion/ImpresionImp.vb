@@ -67,9 +67,7 @@ Public Class ImpresionImp
                 ' Only a Stopped spooler is started. WaitForStatus throws a TimeoutException if
                 ' the spooler is not running within 10 seconds, and then nothing prints.
                 servicio.Start()
-                Dim nuevoEstado As ServiceProcess.ServiceControllerStatus = ServiceProcess.ServiceControllerStatus.Running
-                Dim tiempoEspera As TimeSpan = New TimeSpan(0, 0, 10)
-                servicio.WaitForStatus(nuevoEstado, tiempoEspera)
+                servicio.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, New TimeSpan(0, 0, 10))
             End If
         End If
 
