@@ -222,7 +222,7 @@ Friend Class LaserA4 'Esta impresora sale a 0,0 no tiene margen
 
     Implements ITickeadora
 
-    Private Const ANCHO_MAXIMO_SOLO_TEXTO As Integer = 70
+    Private Const ANCHO_MAXIMO_LASER_A4 As Integer = 70
 
     Private _MargenIzquierdo As Integer = 0
     Private _SaltoDeLinea As Boolean = True
@@ -230,7 +230,7 @@ Friend Class LaserA4 'Esta impresora sale a 0,0 no tiene margen
 
     Protected Overridable ReadOnly Property ANCHO_MAXIMO_TICKET() As Integer
         Get
-            Return ANCHO_MAXIMO_SOLO_TEXTO
+            Return ANCHO_MAXIMO_LASER_A4
         End Get
     End Property
 

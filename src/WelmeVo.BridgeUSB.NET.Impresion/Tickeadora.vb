@@ -118,11 +118,11 @@ End Class
 Class TickeadoraGenerica
     Implements ITickeadora
 
-    Private Const ANCHO_MAXIMO_SOLO_TEXTO As Integer = 48
+    Private Const ANCHO_MAXIMO_GENERICA As Integer = 48
 
     Protected Overridable ReadOnly Property ANCHO_MAXIMO_TICKET As Integer
         Get
-            Return ANCHO_MAXIMO_SOLO_TEXTO
+            Return ANCHO_MAXIMO_GENERICA
         End Get
     End Property
 
