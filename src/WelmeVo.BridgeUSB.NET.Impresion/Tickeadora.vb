@@ -380,7 +380,6 @@ Class TickeadoraStarMicronics
         Dim sCom01 As String = Chr(0)
         Dim sCom02 As String = Chr(Escala)
         Dim sCom03 As String = Chr(2)
-        Dim sCom04 As String
         Const ESC_GS As String = ChrW(27) & ChrW(29)
         Dim Cmd01 As String = ESC_GS & "a" & Chr(1)
         Dim Cmd02 As String = ESC_GS & "yS0" & sCom03
@@ -394,8 +393,7 @@ Class TickeadoraStarMicronics
 
         ' The commands are sent in the order center, model, correction level, cell size,
         ' store, print. Alignment is then set back to left.
-        sCom04 = Cmd01 & Cmd02 & Cmd03 & Cmd04 & Cmd05 & Convert.ToString(Url) & vbLf & Cmd06 & vbCrLf & ESC_GS & "a" & Chr(0)
-        CrearQR = sCom04
+        CrearQR = Cmd01 & Cmd02 & Cmd03 & Cmd04 & Cmd05 & Url & vbLf & Cmd06 & vbCrLf & ESC_GS & "a" & Chr(0)
     End Function
 
     Public Overridable Sub Terminar() Implements ITickeadora.Terminar
