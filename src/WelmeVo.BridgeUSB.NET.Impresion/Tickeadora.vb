@@ -376,24 +376,24 @@ Class TickeadoraStarMicronics
     Private Function CrearQR(ByVal Url As String, ByVal Escala As Integer) As String
         ' The data length goes out as one low byte followed by a zero high byte. That only
         ' holds for data shorter than 256 characters.
-        Dim sStoreStr As String = Char.ConvertFromUtf32(Url.Length())
-        Dim sCom01 As String = Chr(0)
-        Dim sCom02 As String = Chr(Escala)
-        Dim sCom03 As String = Chr(2)
+        Dim sLargoDatos As String = Char.ConvertFromUtf32(Url.Length())
+        Dim sNivelCorreccion As String = Chr(0)
+        Dim sTamanioCelda As String = Chr(Escala)
+        Dim sModelo As String = Chr(2)
         Const ESC_GS As String = ChrW(27) & ChrW(29)
-        Dim Cmd01 As String = ESC_GS & "a" & Chr(1)
-        Dim Cmd02 As String = ESC_GS & "yS0" & sCom03
+        Dim CmdCentrar As String = ESC_GS & "a" & Chr(1)
+        Dim CmdModelo As String = ESC_GS & "yS0" & sModelo
         'Set error correction level: Low correction level
-        Dim Cmd03 As String = ESC_GS & "yS1" & sCom01
-        Dim Cmd04 As String = ESC_GS & "yS2" & sCom02
+        Dim CmdNivelCorreccion As String = ESC_GS & "yS1" & sNivelCorreccion
+        Dim CmdTamanioCelda As String = ESC_GS & "yS2" & sTamanioCelda
         'Store QRCode data (35 to n)
-        Dim Cmd05 As String = ESC_GS & "yD1" & Chr(0) & sStoreStr & Chr(0)
+        Dim CmdGuardarDatos As String = ESC_GS & "yD1" & Chr(0) & sLargoDatos & Chr(0)
         'Print QR Code: Print the symbol data in the Symbol storage area
-        Dim Cmd06 As String = ESC_GS & "yP"
+        Dim CmdImprimir As String = ESC_GS & "yP"
 
         ' The commands are sent in the order center, model, correction level, cell size,
         ' store, print. Alignment is then set back to left.
-        CrearQR = Cmd01 & Cmd02 & Cmd03 & Cmd04 & Cmd05 & Url & vbLf & Cmd06 & vbCrLf & ESC_GS & "a" & Chr(0)
+        CrearQR = CmdCentrar & CmdModelo & CmdNivelCorreccion & CmdTamanioCelda & CmdGuardarDatos & Url & vbLf & CmdImprimir & vbCrLf & ESC_GS & "a" & Chr(0)
     End Function
 
     Public Overridable Sub Terminar() Implements ITickeadora.Terminar
