@@ -461,7 +461,7 @@ Friend Class TickeadoraBematech
             For x As Integer = 0 To bmpImagen.Width - 1
                 Dim colorPixel As Color = bmpImagen.GetPixel(x, y)
                 ' The weights are 0.3 for R, 0.59 for G and 0.11 for B. Pixels darker than 127
-                ' print black. For example, pure red (255,0,0) gives 77 and prints black, while
+                ' print black. For example, pure red (255,0,0) gives 76 and prints black, while
                 ' gray 128 prints white.
                 Dim luminance As Integer = CInt(colorPixel.R * 0.3 + colorPixel.G * 0.59 + colorPixel.B * 0.11)
                 dots(index) = (luminance < threshold)

@@ -759,7 +759,7 @@ Class TickeadoraRongta
         End While
         bw.Write(ChrW(&H1B)) ' Esc
         bw.Write(ChrW(&H33)) ' 3
-        ' Line spacing is restored after the logo. The value differs per maker (60 here, 32
+        ' Line spacing is restored after the logo. The value differs per maker (32 here, 60
         ' for Citizen).
         bw.Write(CByte(32))
     End Sub
