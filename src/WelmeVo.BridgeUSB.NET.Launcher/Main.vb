@@ -16,13 +16,13 @@ Module Main
     <STAThread>
     Public Function Main(ByVal args As String()) As Integer
         Try
-            Dim intermedio As Integer = 0
+            Dim demora As Integer = 0
             If args.Length > 0 Then
-                intermedio = Val(args.First())
+                demora = Val(args.First())
             End If
 
-            If intermedio <> 0 Then
-                Threading.Thread.Sleep(intermedio)
+            If demora <> 0 Then
+                Threading.Thread.Sleep(demora)
             End If
 
             DirectorioActualizacion = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & Path.DirectorySeparatorChar & NombreCarpetaDescarga
@@ -94,7 +94,7 @@ Module Main
         End If
 
         'Get zips in folder, only save the larger
-        Dim folders As FileInfo() = directoryUpdate.GetFiles("*.zip")
+        Dim zipFiles As FileInfo() = directoryUpdate.GetFiles("*.zip")
         Dim selectedZipFileInfo As FileInfo = Nothing
 
 
@@ -102,7 +102,7 @@ Module Main
         Dim verName As String
         Dim verNameFile As String
         Dim verSelected As String = versionActualBridge
-        For Each item As FileInfo In folders
+        For Each item As FileInfo In zipFiles
             verName = item.FullName.Remove(item.FullName.IndexOf(".zip"))
             verNameFile = verName.Substring(verName.IndexOf("_") + 1)
             'A zip not named NAME_VVVVVV.zip is not an update: it is left alone
