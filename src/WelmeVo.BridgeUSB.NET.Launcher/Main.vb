@@ -74,9 +74,9 @@ Module Main
         'As we take as reference only number build and revision,
         'we are verifying that it comes with this information
         If arrayVersionParseo.Length = 4 Then
-            versionParseada = arrayVersionParseo(1).ToString().Trim().PadLeft(2, "0"c) & _
-                arrayVersionParseo(2).ToString().Trim().PadLeft(2, "0"c) & _
-                arrayVersionParseo(3).ToString().Trim().PadLeft(2, "0"c)
+            versionParseada = arrayVersionParseo(1).Trim().PadLeft(2, "0"c) & _
+                arrayVersionParseo(2).Trim().PadLeft(2, "0"c) & _
+                arrayVersionParseo(3).Trim().PadLeft(2, "0"c)
         End If
 
         Return versionParseada
@@ -348,9 +348,7 @@ Module Main
             Throw New Exception("FORMATO DE VERSION NO VALIDO EJEMPLO CORRECTO=040005")
         End If
 
-        Dim resta As Integer = CInt(v1) - CInt(v2)
-
-        Return resta
+        Return CInt(v1) - CInt(v2)
 
     End Function
 
