@@ -16,13 +16,13 @@ Module Main
     <STAThread>
     Public Function Main(ByVal args As String()) As Integer
         Try
-            Dim intermedio As Integer = 0
+            Dim demora As Integer = 0
             If args.Length > 0 Then
-                intermedio = Val(args.First())
+                demora = Val(args.First())
             End If
 
-            If intermedio <> 0 Then
-                Threading.Thread.Sleep(intermedio)
+            If demora <> 0 Then
+                Threading.Thread.Sleep(demora)
             End If
 
             DirectorioActualizacion = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & Path.DirectorySeparatorChar & NombreCarpetaDescarga
@@ -74,9 +74,9 @@ Module Main
         'As we take as reference only number build and revision,
         'we are verifying that it comes with this information
         If arrayVersionParseo.Length = 4 Then
-            versionParseada = arrayVersionParseo(1).ToString().Trim().PadLeft(2, "0"c) & _
-                arrayVersionParseo(2).ToString().Trim().PadLeft(2, "0"c) & _
-                arrayVersionParseo(3).ToString().Trim().PadLeft(2, "0"c)
+            versionParseada = arrayVersionParseo(1).Trim().PadLeft(2, "0"c) & _
+                arrayVersionParseo(2).Trim().PadLeft(2, "0"c) & _
+                arrayVersionParseo(3).Trim().PadLeft(2, "0"c)
         End If
 
         Return versionParseada
@@ -94,7 +94,7 @@ Module Main
         End If
 
         'Get zips in folder, only save the larger
-        Dim folders As FileInfo() = directoryUpdate.GetFiles("*.zip")
+        Dim zipFiles As FileInfo() = directoryUpdate.GetFiles("*.zip")
         Dim selectedZipFileInfo As FileInfo = Nothing
 
 
@@ -102,7 +102,7 @@ Module Main
         Dim verName As String
         Dim verNameFile As String
         Dim verSelected As String = versionActualBridge
-        For Each item As FileInfo In folders
+        For Each item As FileInfo In zipFiles
             verName = item.FullName.Remove(item.FullName.IndexOf(".zip"))
             verNameFile = verName.Substring(verName.IndexOf("_") + 1)
             'A zip not named NAME_VVVVVV.zip is not an update: it is left alone
@@ -348,9 +348,7 @@ Module Main
             Throw New Exception("FORMATO DE VERSION NO VALIDO EJEMPLO CORRECTO=040005")
         End If
 
-        Dim resta As Integer = CInt(v1) - CInt(v2)
-
-        Return resta
+        Return CInt(v1) - CInt(v2)
 
     End Function
 
