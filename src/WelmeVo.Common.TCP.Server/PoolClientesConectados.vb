@@ -430,13 +430,13 @@ Friend Class PoolClientesConectados
                             ' Free slots are skipped so an already closed connection is not closed
                             ' again.
                             If Not _LstClientesConectados(intContador).EstaLibre Then
-                                ' DateDiff returns seconds here despite the variable name, and it
+                                ' DateDiff returns seconds here, and the result
                                 ' is compared with 10 * 60 = 600. A connection is closed only
                                 ' after more than 600 seconds without activity.
-                                Dim intMinutosSinDescargar As Long = DateDiff(DateInterval.Second, _LstClientesConectados(intContador).TiempoInactivo, Date.Now)
+                                Dim intSegundosInactivo As Long = DateDiff(DateInterval.Second, _LstClientesConectados(intContador).TiempoInactivo, Date.Now)
 
                                 'Si pasaron más de 10 minutos sin actividad, se cierra la conexión
-                                If intMinutosSinDescargar > (MINUTOS_TIEMPO_MAXIMO_MINUTOS_INACTIVIDAD * 60) Then
+                                If intSegundosInactivo > (MINUTOS_TIEMPO_MAXIMO_MINUTOS_INACTIVIDAD * 60) Then
                                     _LstClientesConectados(intContador).CerrarConexion() 'Aca tengo el objeto que representa la conexion asincronica
                                 End If
                             End If
