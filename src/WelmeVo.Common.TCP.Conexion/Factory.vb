@@ -9,18 +9,18 @@ Public Class Factory
                                 ByVal EsTCPServer As Boolean) As absConexion
 
         Select Case TipoDeEncriptacion
-            Case 0
+            Case absConexion.TipoEncriptacion.TextoPlano
                 Return New ConexionTextoPlano(ClienteTCP, FormateadorMensajes)
-            Case 1
+            Case absConexion.TipoEncriptacion.SSLv2
                 ' SSL 2.0 and 3.0 are broken: types 1 and 2 take the system's default protocols (TLS).
                 Return New ConexionSSL(ClienteTCP, FormateadorMensajes, Certificado, Authentication.SslProtocols.None, EsTCPServer)
-            Case 2
+            Case absConexion.TipoEncriptacion.SSLv3
                 Return New ConexionSSL(ClienteTCP, FormateadorMensajes, Certificado, Authentication.SslProtocols.None, EsTCPServer)
-            Case 3
+            Case absConexion.TipoEncriptacion.TLSv1
                 Return New ConexionSSL(ClienteTCP, FormateadorMensajes, Certificado, Authentication.SslProtocols.Tls, EsTCPServer)
-            Case 4
+            Case absConexion.TipoEncriptacion.TLSv11
                 Return New ConexionSSL(ClienteTCP, FormateadorMensajes, Certificado, Authentication.SslProtocols.Tls11, EsTCPServer)
-            Case 5
+            Case absConexion.TipoEncriptacion.TLSv12
                 Return New ConexionSSL(ClienteTCP, FormateadorMensajes, Certificado, Authentication.SslProtocols.Tls12, EsTCPServer)
             Case Else
                 Throw New System.Exception("TIPO DE ENCRIPTACION " & TipoDeEncriptacion & " NO IMPLEMENTADA")
