@@ -128,8 +128,8 @@ Public Class ConexionTextoPlano
         SyncLock _LockDetener
 
             Try
-                Dim intInt As Integer = LeerDatosDelBuffer(ar)
-                If intInt > 0 Then
+                Dim intBytesCount As Integer = LeerDatosDelBuffer(ar)
+                If intBytesCount > 0 Then
                     EsperarDatosDelCliente() 'VOLVER A ESPERAR MENSAJES
                 Else
                     If Not _Detenido Then Desconectar()
