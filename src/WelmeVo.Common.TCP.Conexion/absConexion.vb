@@ -243,8 +243,7 @@ Public Class CertificadoSSL
         Try
             Dim _MemoryStream As New IO.MemoryStream(_Bytes)
             Dim _BinaryFormatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
-            Dim Retorno As Object = _BinaryFormatter.Deserialize(_MemoryStream)
-            Return Retorno
+            Return _BinaryFormatter.Deserialize(_MemoryStream)
         Catch
             Return Nothing
         End Try
