@@ -252,11 +252,11 @@ Public Class CertificadoSSL
     Public Shared Function ValidarCertificado(ByVal sender As Object,
                                     ByVal certificate As Security.Cryptography.X509Certificates.X509Certificate,
                                     ByVal chain As Security.Cryptography.X509Certificates.X509Chain,
-                                    ByVal sslPolicyErrors__1 As System.Net.Security.SslPolicyErrors) As Boolean
+                                    ByVal policyErrors As System.Net.Security.SslPolicyErrors) As Boolean
 
         ' Only a certificate without policy errors is accepted: a trusted chain, in date and,
         ' on the client side, issued to the host name it authenticates (SSL_TARGETHOST).
-        Return sslPolicyErrors__1 = SslPolicyErrors.None
+        Return policyErrors = SslPolicyErrors.None
 
     End Function
 End Class
