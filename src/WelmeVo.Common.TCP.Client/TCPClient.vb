@@ -219,7 +219,7 @@ Public Class TCPClient
         End Get
     End Property
 
-    Private Sub CambioEstadoConexion(IdConexion As Integer, DireccionIp As String, Estado As ITransActTCPClient.EstadoClienteConectado) Handles _ConexionServidor.evtCambioEstadoConexion
+    Private Sub CambioEstadoConexion(IdConexion As Integer, DireccionIp As String, Estado As absConexion.EstadoClienteConectado) Handles _ConexionServidor.evtCambioEstadoConexion
         NotificarEstadoConexion(ObtenerEstadoByEstadoConexion(Estado))
     End Sub
 
