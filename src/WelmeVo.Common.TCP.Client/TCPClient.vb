@@ -139,7 +139,7 @@ Public Class TCPClient
     End Sub
 
     Public Sub SetCertificadoFromHex(HexCertificado As String) Implements ITransActTCPClient.SetCertificadoFromHex
-        ' When the encryption type is NO_ENCRIPTADO, the certificate is silently ignored.
+        ' When the encryption type is TextoPlano, the certificate is silently ignored.
         If Not TipoEncriptacionRequiereCertificado() Then Return
 
         _Certificado = CertificadoSSL.FromHex(HexCertificado)
