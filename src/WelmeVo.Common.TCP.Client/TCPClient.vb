@@ -284,9 +284,7 @@ Public Class TCPClient
             If _DetenidoPorElUsuario Then Return
             If _Reconectando Then Return
             If IsNothing(_ConexionServidor) OrElse Not _ConexionServidor.EstaConectado Then
-                If IsNothing(_ConexionServidor) OrElse Not _ConexionServidor.EstaConectado Then
-                    ConectarSocket()
-                End If
+                ConectarSocket()
             End If
         End SyncLock
 
