@@ -139,7 +139,7 @@ Public Class TCPClient
     End Sub
 
     Public Sub SetCertificadoFromHex(HexCertificado As String) Implements ITransActTCPClient.SetCertificadoFromHex
-        ' When the encryption type is NO_ENCRIPTADO, the certificate is silently ignored.
+        ' When the encryption type is TextoPlano, the certificate is silently ignored.
         If Not TipoEncriptacionRequiereCertificado() Then Return
 
         _Certificado = CertificadoSSL.FromHex(HexCertificado)
@@ -219,7 +219,7 @@ Public Class TCPClient
         End Get
     End Property
 
-    Private Sub CambioEstadoConexion(IdConexion As Integer, DireccionIp As String, Estado As ITransActTCPClient.EstadoClienteConectado) Handles _ConexionServidor.evtCambioEstadoConexion
+    Private Sub CambioEstadoConexion(IdConexion As Integer, DireccionIp As String, Estado As absConexion.EstadoClienteConectado) Handles _ConexionServidor.evtCambioEstadoConexion
         NotificarEstadoConexion(ObtenerEstadoByEstadoConexion(Estado))
     End Sub
 
@@ -284,9 +284,7 @@ Public Class TCPClient
             If _DetenidoPorElUsuario Then Return
             If _Reconectando Then Return
             If IsNothing(_ConexionServidor) OrElse Not _ConexionServidor.EstaConectado Then
-                If IsNothing(_ConexionServidor) OrElse Not _ConexionServidor.EstaConectado Then
-                    ConectarSocket()
-                End If
+                ConectarSocket()
             End If
         End SyncLock
 

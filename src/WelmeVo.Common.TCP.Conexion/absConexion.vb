@@ -243,8 +243,7 @@ Public Class CertificadoSSL
         Try
             Dim _MemoryStream As New IO.MemoryStream(_Bytes)
             Dim _BinaryFormatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
-            Dim Retorno As Object = _BinaryFormatter.Deserialize(_MemoryStream)
-            Return Retorno
+            Return _BinaryFormatter.Deserialize(_MemoryStream)
         Catch
             Return Nothing
         End Try
@@ -253,11 +252,11 @@ Public Class CertificadoSSL
     Public Shared Function ValidarCertificado(ByVal sender As Object,
                                     ByVal certificate As Security.Cryptography.X509Certificates.X509Certificate,
                                     ByVal chain As Security.Cryptography.X509Certificates.X509Chain,
-                                    ByVal sslPolicyErrors__1 As System.Net.Security.SslPolicyErrors) As Boolean
+                                    ByVal policyErrors As System.Net.Security.SslPolicyErrors) As Boolean
 
         ' Only a certificate without policy errors is accepted: a trusted chain, in date and,
         ' on the client side, issued to the host name it authenticates (SSL_TARGETHOST).
-        Return sslPolicyErrors__1 = SslPolicyErrors.None
+        Return policyErrors = SslPolicyErrors.None
 
     End Function
 End Class
