@@ -434,16 +434,16 @@ Public Class Configuracion
     ''' <param name="Puertos"></param>
     ''' <remarks></remarks>
     Public Shared Sub GuardarListaPuertosPOSParaBroadcast(ByVal Puertos As List(Of Short), Optional ByVal RutaEjecutable As String = "")
-        Dim LueradelaPascua As String = String.Empty
+        Dim StringList As String = String.Empty
         ' An empty list stores an empty value rather than removing the key, and reading it back
         ' gives an empty list. A list that is Nothing throws on Count.
         If Puertos.Count > 0 Then
             ' For example, 9001 and 9002 are stored as "9001;9002", the format
             ' ObtenerListaPuertosPOSParaBroadcast parses.
-            LueradelaPascua = String.Join(";", Puertos)
+            StringList = String.Join(";", Puertos)
 
         End If
-        GuardarParametro("ListaPuertosPOSParaBroadcast", Trim(LueradelaPascua), RutaEjecutable)
+        GuardarParametro("ListaPuertosPOSParaBroadcast", Trim(StringList), RutaEjecutable)
     End Sub
     ''' <summary>
     ''' Permite guardar una lista de nombres asociados a numeros de serie
@@ -453,15 +453,15 @@ Public Class Configuracion
     Friend Shared Sub GuardarListaNombresDispositivos(ByVal Nombres As List(Of String), Optional ByVal RutaEjecutable As String = "")
 
 
-        Dim LueradelaPascua As String = String.Empty
+        Dim StringList As String = String.Empty
         If Nombres.Count > 0 Then
             ' This is the same ';' format ObtenerListaNombresDispositivo reads, so a name
             ' containing ';' comes back as two names.
-            LueradelaPascua = String.Join(";", Nombres)
+            StringList = String.Join(";", Nombres)
 
         End If
 
-        GuardarParametro("ListaNombresDispositivos", Trim(LueradelaPascua), RutaEjecutable)
+        GuardarParametro("ListaNombresDispositivos", Trim(StringList), RutaEjecutable)
     End Sub
 #End Region
 
