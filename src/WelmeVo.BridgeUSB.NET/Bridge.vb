@@ -210,9 +210,9 @@ Class Bridge
 
         If arrVersion.Length = 4 Then
             strNuevoID = _
-                arrVersion(1).ToString.Trim.PadLeft(2, "0"c) & _
-                arrVersion(2).ToString.Trim.PadLeft(2, "0"c) & _
-                arrVersion(3).ToString.Trim.PadLeft(2, "0"c)
+                arrVersion(1).Trim.PadLeft(2, "0"c) & _
+                arrVersion(2).Trim.PadLeft(2, "0"c) & _
+                arrVersion(3).Trim.PadLeft(2, "0"c)
         End If
 
         Return strNuevoID

@@ -573,7 +573,7 @@ Public Class Configuracion
     Friend Shared Function ObtenerBridgeImpresion() As Boolean
         ' Compared case-insensitively after trimming, so "true", " TRUE " and "True" all enable
         ' it; an absent key means False.
-        Return (Trim(ObtenerConfig("BridgeImpresion")).ToString.ToUpper = "TRUE")
+        Return (Trim(ObtenerConfig("BridgeImpresion")).ToUpper = "TRUE")
 
     End Function
 
@@ -583,7 +583,7 @@ Public Class Configuracion
     ''' <returns></returns>
     ''' <remarks></remarks>
     Friend Shared Function ObtenerTrazaEncendida() As Boolean
-        Return (Trim(ObtenerConfig("TrazaEncendida")).ToString.ToUpper = "TRUE")
+        Return (Trim(ObtenerConfig("TrazaEncendida")).ToUpper = "TRUE")
 
     End Function
 
@@ -599,7 +599,7 @@ Public Class Configuracion
         Dim TipoActualizacion As String = ObtenerConfig("TipoActualizacion")
         ' Only the exact text "0", after trimming, gives 0 (unsigned updates). Anything else,
         ' including an absent key or an unreadable file, gives 1, so the signature is checked.
-        Return IIf(TipoActualizacion.Trim().Equals("0"), CInt(0), CInt(1))
+        Return IIf(TipoActualizacion.Trim().Equals("0"), 0, 1)
 
     End Function
     ''' <summary>
@@ -624,7 +624,7 @@ Public Class Configuracion
     ''' <remarks></remarks>
 
     Friend Shared Function ObtenerUtilizaProxy() As Boolean
-        Return (Trim(ObtenerConfig("UtilizaBridgeProxy")).ToString.ToUpper = "TRUE")
+        Return (Trim(ObtenerConfig("UtilizaBridgeProxy")).ToUpper = "TRUE")
     End Function
 
     ''' <summary>
@@ -709,10 +709,10 @@ Public Class Configuracion
             If Trim(ObtenerConfig("ComandoDeCorteImpresora")) = "" Then
                 Return ""
             Else
-                Return Trim(ObtenerConfig("ComandoDeCorteImpresora")).ToString
+                Return Trim(ObtenerConfig("ComandoDeCorteImpresora"))
             End If
         Else
-            Return Trim(ObtenerConfig("ComandoDeCorteImpresoraSoloTexto")).ToString
+            Return Trim(ObtenerConfig("ComandoDeCorteImpresoraSoloTexto"))
         End If
     End Function
 
