@@ -227,20 +227,20 @@ Public Class Configuracion
     ''' <summary>
     ''' Permite establecer la direccion publica del Bridge como proxy
     ''' </summary>
-    ''' <param name="Hora"></param>
+    ''' <param name="Direccion"></param>
     ''' <remarks></remarks>
-    Public Shared Sub GuardarDireccionBridgeProxy(ByVal Hora As String, Optional ByVal RutaEjecutable As String = "")
-        GuardarParametro("DireccionBridgeProxy", Hora, RutaEjecutable)
+    Public Shared Sub GuardarDireccionBridgeProxy(ByVal Direccion As String, Optional ByVal RutaEjecutable As String = "")
+        GuardarParametro("DireccionBridgeProxy", Direccion, RutaEjecutable)
 
     End Sub
     ''' <summary>
     ''' Permite establecer la ruta donde el bridge espera que se encuentre el programa
     ''' con el que se abre el gavetero o se imprime
     ''' </summary>
-    ''' <param name="Hora"></param>
+    ''' <param name="Programa"></param>
     ''' <remarks></remarks>
-    Public Shared Sub GuardarBridgePrograma(ByVal Hora As String, Optional ByVal RutaEjecutable As String = "")
-        GuardarParametro("BridgePrograma", Hora, RutaEjecutable)
+    Public Shared Sub GuardarBridgePrograma(ByVal Programa As String, Optional ByVal RutaEjecutable As String = "")
+        GuardarParametro("BridgePrograma", Programa, RutaEjecutable)
 
     End Sub
 
