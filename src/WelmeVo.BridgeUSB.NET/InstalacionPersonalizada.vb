@@ -86,8 +86,8 @@ Imports Microsoft.Win32
             If InstalarComoServicio = True Then
                 Dim objInstalador As New InstalarServicio
                 Dim MensajeError As String = ""
-                Dim Lanzador As Boolean = objInstalador.InstallService(RutaEjecutablePorDefecto, NombreAplicacion, NombreAplicacion, MensajeError)
-                If Lanzador = True Then
+                Dim Instalado As Boolean = objInstalador.InstallService(RutaEjecutablePorDefecto, NombreAplicacion, NombreAplicacion, MensajeError)
+                If Instalado = True Then
                     Dim s As New ServiceController(NombreAplicacion)
                     s.Start()
                 Else
