@@ -41,68 +41,68 @@ Public Class frmConfiguracionImpresora
         Me.cmbTipoImpresora.DisplayMember = "NomTipoImpresora"
 
 
-        Dim item1 As New TipoImpresoraItem
-        item1.IdTipoImpresora = 0
-        item1.NomTipoImpresora = "Tickets Generica"
-        Me.cmbTipoImpresora.Items.Add(item1)
-        If (TipoImpresora = item1.IdTipoImpresora) Then
-            Me.cmbTipoImpresora.SelectedItem = item1
+        Dim itemGenerica As New TipoImpresoraItem
+        itemGenerica.IdTipoImpresora = 0
+        itemGenerica.NomTipoImpresora = "Tickets Generica"
+        Me.cmbTipoImpresora.Items.Add(itemGenerica)
+        If (TipoImpresora = itemGenerica.IdTipoImpresora) Then
+            Me.cmbTipoImpresora.SelectedItem = itemGenerica
         End If
 
-        Dim item2 As New TipoImpresoraItem
-        item2.IdTipoImpresora = 1
-        item2.NomTipoImpresora = "Tickeadora Citizen"
-        Me.cmbTipoImpresora.Items.Add(item2)
-        If (TipoImpresora = item2.IdTipoImpresora) Then
-            Me.cmbTipoImpresora.SelectedItem = item2
+        Dim itemCitizen As New TipoImpresoraItem
+        itemCitizen.IdTipoImpresora = 1
+        itemCitizen.NomTipoImpresora = "Tickeadora Citizen"
+        Me.cmbTipoImpresora.Items.Add(itemCitizen)
+        If (TipoImpresora = itemCitizen.IdTipoImpresora) Then
+            Me.cmbTipoImpresora.SelectedItem = itemCitizen
         End If
 
-        Dim item8 As New TipoImpresoraItem
-        item8.IdTipoImpresora = 2
-        item8.NomTipoImpresora = "Rongta"
-        Me.cmbTipoImpresora.Items.Add(item8)
-        If (TipoImpresora = item8.IdTipoImpresora) Then
-            Me.cmbTipoImpresora.SelectedItem = item8
+        Dim itemRongta As New TipoImpresoraItem
+        itemRongta.IdTipoImpresora = 2
+        itemRongta.NomTipoImpresora = "Rongta"
+        Me.cmbTipoImpresora.Items.Add(itemRongta)
+        If (TipoImpresora = itemRongta.IdTipoImpresora) Then
+            Me.cmbTipoImpresora.SelectedItem = itemRongta
         End If
 
-        Dim item9 As New TipoImpresoraItem
-        item9.IdTipoImpresora = 3
-        item9.NomTipoImpresora = "Bematech"
-        Me.cmbTipoImpresora.Items.Add(item9)
-        If (TipoImpresora = item9.IdTipoImpresora) Then
-            Me.cmbTipoImpresora.SelectedItem = item9
+        Dim itemBematech As New TipoImpresoraItem
+        itemBematech.IdTipoImpresora = 3
+        itemBematech.NomTipoImpresora = "Bematech"
+        Me.cmbTipoImpresora.Items.Add(itemBematech)
+        If (TipoImpresora = itemBematech.IdTipoImpresora) Then
+            Me.cmbTipoImpresora.SelectedItem = itemBematech
         End If
 
-        Dim item10 As New TipoImpresoraItem
-        item10.IdTipoImpresora = 4
-        item10.NomTipoImpresora = "Epson"
-        Me.cmbTipoImpresora.Items.Add(item10)
-        If (TipoImpresora = item10.IdTipoImpresora) Then
-            Me.cmbTipoImpresora.SelectedItem = item10
+        Dim itemEpson As New TipoImpresoraItem
+        itemEpson.IdTipoImpresora = 4
+        itemEpson.NomTipoImpresora = "Epson"
+        Me.cmbTipoImpresora.Items.Add(itemEpson)
+        If (TipoImpresora = itemEpson.IdTipoImpresora) Then
+            Me.cmbTipoImpresora.SelectedItem = itemEpson
         End If
 
-        Dim item11 As New TipoImpresoraItem
-        item11.IdTipoImpresora = 5
-        item11.NomTipoImpresora = "StarMicronics"
-        Me.cmbTipoImpresora.Items.Add(item11)
-        If (TipoImpresora = item11.IdTipoImpresora) Then
-            Me.cmbTipoImpresora.SelectedItem = item11
+        Dim itemStarMicronics As New TipoImpresoraItem
+        itemStarMicronics.IdTipoImpresora = 5
+        itemStarMicronics.NomTipoImpresora = "StarMicronics"
+        Me.cmbTipoImpresora.Items.Add(itemStarMicronics)
+        If (TipoImpresora = itemStarMicronics.IdTipoImpresora) Then
+            Me.cmbTipoImpresora.SelectedItem = itemStarMicronics
         End If
 
-        Dim item12 As New TipoImpresoraItem
-        item12.IdTipoImpresora = 6
-        item12.NomTipoImpresora = "Laser A4"
-        Me.cmbTipoImpresora.Items.Add(item12)
-        If (TipoImpresora = item12.IdTipoImpresora) Then
-            Me.cmbTipoImpresora.SelectedItem = item12
+        Dim itemLaserA4 As New TipoImpresoraItem
+        itemLaserA4.IdTipoImpresora = 6
+        itemLaserA4.NomTipoImpresora = "Laser A4"
+        Me.cmbTipoImpresora.Items.Add(itemLaserA4)
+        If (TipoImpresora = itemLaserA4.IdTipoImpresora) Then
+            Me.cmbTipoImpresora.SelectedItem = itemLaserA4
         End If
 
-        Dim item13 As New TipoImpresoraItem
-        item13.IdTipoImpresora = 7
-        item13.NomTipoImpresora = "Tickets SoloTexto"
-        Me.cmbTipoImpresora.Items.Add(item13)
-        If (TipoImpresora = item13.IdTipoImpresora) Then
-            Me.cmbTipoImpresora.SelectedItem = item13
+        Dim itemSoloTexto As New TipoImpresoraItem
+        itemSoloTexto.IdTipoImpresora = 7
+        itemSoloTexto.NomTipoImpresora = "Tickets SoloTexto"
+        Me.cmbTipoImpresora.Items.Add(itemSoloTexto)
+        If (TipoImpresora = itemSoloTexto.IdTipoImpresora) Then
+            Me.cmbTipoImpresora.SelectedItem = itemSoloTexto
         End If
 
 
