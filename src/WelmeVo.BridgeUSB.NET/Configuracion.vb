@@ -227,20 +227,20 @@ Public Class Configuracion
     ''' <summary>
     ''' Permite establecer la direccion publica del Bridge como proxy
     ''' </summary>
-    ''' <param name="Hora"></param>
+    ''' <param name="Direccion"></param>
     ''' <remarks></remarks>
-    Public Shared Sub GuardarDireccionBridgeProxy(ByVal Hora As String, Optional ByVal RutaEjecutable As String = "")
-        GuardarParametro("DireccionBridgeProxy", Hora, RutaEjecutable)
+    Public Shared Sub GuardarDireccionBridgeProxy(ByVal Direccion As String, Optional ByVal RutaEjecutable As String = "")
+        GuardarParametro("DireccionBridgeProxy", Direccion, RutaEjecutable)
 
     End Sub
     ''' <summary>
     ''' Permite establecer la ruta donde el bridge espera que se encuentre el programa
     ''' con el que se abre el gavetero o se imprime
     ''' </summary>
-    ''' <param name="Hora"></param>
+    ''' <param name="Programa"></param>
     ''' <remarks></remarks>
-    Public Shared Sub GuardarBridgePrograma(ByVal Hora As String, Optional ByVal RutaEjecutable As String = "")
-        GuardarParametro("BridgePrograma", Hora, RutaEjecutable)
+    Public Shared Sub GuardarBridgePrograma(ByVal Programa As String, Optional ByVal RutaEjecutable As String = "")
+        GuardarParametro("BridgePrograma", Programa, RutaEjecutable)
 
     End Sub
 
@@ -434,16 +434,16 @@ Public Class Configuracion
     ''' <param name="Puertos"></param>
     ''' <remarks></remarks>
     Public Shared Sub GuardarListaPuertosPOSParaBroadcast(ByVal Puertos As List(Of Short), Optional ByVal RutaEjecutable As String = "")
-        Dim LueradelaPascua As String = String.Empty
+        Dim StringList As String = String.Empty
         ' An empty list stores an empty value rather than removing the key, and reading it back
         ' gives an empty list. A list that is Nothing throws on Count.
         If Puertos.Count > 0 Then
             ' For example, 9001 and 9002 are stored as "9001;9002", the format
             ' ObtenerListaPuertosPOSParaBroadcast parses.
-            LueradelaPascua = String.Join(";", Puertos)
+            StringList = String.Join(";", Puertos)
 
         End If
-        GuardarParametro("ListaPuertosPOSParaBroadcast", Trim(LueradelaPascua), RutaEjecutable)
+        GuardarParametro("ListaPuertosPOSParaBroadcast", Trim(StringList), RutaEjecutable)
     End Sub
     ''' <summary>
     ''' Permite guardar una lista de nombres asociados a numeros de serie
@@ -453,15 +453,15 @@ Public Class Configuracion
     Friend Shared Sub GuardarListaNombresDispositivos(ByVal Nombres As List(Of String), Optional ByVal RutaEjecutable As String = "")
 
 
-        Dim LueradelaPascua As String = String.Empty
+        Dim StringList As String = String.Empty
         If Nombres.Count > 0 Then
             ' This is the same ';' format ObtenerListaNombresDispositivo reads, so a name
             ' containing ';' comes back as two names.
-            LueradelaPascua = String.Join(";", Nombres)
+            StringList = String.Join(";", Nombres)
 
         End If
 
-        GuardarParametro("ListaNombresDispositivos", Trim(LueradelaPascua), RutaEjecutable)
+        GuardarParametro("ListaNombresDispositivos", Trim(StringList), RutaEjecutable)
     End Sub
 #End Region
 
@@ -573,7 +573,7 @@ Public Class Configuracion
     Friend Shared Function ObtenerBridgeImpresion() As Boolean
         ' Compared case-insensitively after trimming, so "true", " TRUE " and "True" all enable
         ' it; an absent key means False.
-        Return (Trim(ObtenerConfig("BridgeImpresion")).ToString.ToUpper = "TRUE")
+        Return (Trim(ObtenerConfig("BridgeImpresion")).ToUpper = "TRUE")
 
     End Function
 
@@ -583,7 +583,7 @@ Public Class Configuracion
     ''' <returns></returns>
     ''' <remarks></remarks>
     Friend Shared Function ObtenerTrazaEncendida() As Boolean
-        Return (Trim(ObtenerConfig("TrazaEncendida")).ToString.ToUpper = "TRUE")
+        Return (Trim(ObtenerConfig("TrazaEncendida")).ToUpper = "TRUE")
 
     End Function
 
@@ -599,7 +599,7 @@ Public Class Configuracion
         Dim TipoActualizacion As String = ObtenerConfig("TipoActualizacion")
         ' Only the exact text "0", after trimming, gives 0 (unsigned updates). Anything else,
         ' including an absent key or an unreadable file, gives 1, so the signature is checked.
-        Return IIf(TipoActualizacion.Trim().Equals("0"), CInt(0), CInt(1))
+        Return IIf(TipoActualizacion.Trim().Equals("0"), 0, 1)
 
     End Function
     ''' <summary>
@@ -624,7 +624,7 @@ Public Class Configuracion
     ''' <remarks></remarks>
 
     Friend Shared Function ObtenerUtilizaProxy() As Boolean
-        Return (Trim(ObtenerConfig("UtilizaBridgeProxy")).ToString.ToUpper = "TRUE")
+        Return (Trim(ObtenerConfig("UtilizaBridgeProxy")).ToUpper = "TRUE")
     End Function
 
     ''' <summary>
@@ -709,10 +709,10 @@ Public Class Configuracion
             If Trim(ObtenerConfig("ComandoDeCorteImpresora")) = "" Then
                 Return ""
             Else
-                Return Trim(ObtenerConfig("ComandoDeCorteImpresora")).ToString
+                Return Trim(ObtenerConfig("ComandoDeCorteImpresora"))
             End If
         Else
-            Return Trim(ObtenerConfig("ComandoDeCorteImpresoraSoloTexto")).ToString
+            Return Trim(ObtenerConfig("ComandoDeCorteImpresoraSoloTexto"))
         End If
     End Function
 
