@@ -51,11 +51,11 @@ Friend Class CnxTCPSwitch
         _SegundosTimeoutMsg = SegsTimeoutMsg
 
         If _EsHTTP Then
-            _CnxTCP = New WelmeVo.Common.TCP.Client.TCPClient(TipoEncriptacion, 0)
+            _CnxTCP = New WelmeVo.Common.TCP.Client.TCPClient(TipoEncriptacion, WelmeVo.Common.TCP.Client.ITransActTCPClient.TipoMetaDataMensajes.SinMetaData)
         Else
             ' Non-HTTP replies are framed between Chr(2) and Chr(3), and the handler treats
             ' each such message as the complete reply.
-            _CnxTCP = New WelmeVo.Common.TCP.Client.TCPClient(TipoEncriptacion, 1)
+            _CnxTCP = New WelmeVo.Common.TCP.Client.TCPClient(TipoEncriptacion, WelmeVo.Common.TCP.Client.ITransActTCPClient.TipoMetaDataMensajes.SeparadorInicio_SeparadorFin)
             _CnxTCP.SetMetaDataSeparadorInicioYFin(SEPARADOR_INICIO, SEPARADOR_FIN)
         End If
         _CnxTCP.SetCertificadoFromHex("")
