@@ -66,7 +66,7 @@ Friend Class CnxTCPSwitch
         Dim strRespuesta As String = ""
         Dim DBLTiempoInicio As DateTime
 
-        ' LlegoRespuestaDePOS counts packets and stamps the first arrival into these fields,
+        ' LlegoRespuestaDeSwitch counts packets and stamps the first arrival into these fields,
         ' so they must start from zero on every call.
         _CantPaquetesHttp = 0
         _TiempoArriboPrimerPaqueteHttp = Nothing
@@ -110,7 +110,7 @@ Friend Class CnxTCPSwitch
                 Threading.Thread.Sleep(30)
             End While
         Else
-            ' _LlegoRespuesta is set only by LlegoRespuestaDePOS when the client raises
+            ' _LlegoRespuesta is set only by LlegoRespuestaDeSwitch when the client raises
             ' evtLlegoMensajeDeServidor.
             Do While Not _LlegoRespuesta
                 ' The comparison is strict: with a limit of 30, the timeout fires only once
@@ -138,7 +138,7 @@ Friend Class CnxTCPSwitch
     End Function
 
 
-    Private Sub LlegoRespuestaDePOS(Mensaje As String) Handles _CnxTCP.evtLlegoMensajeDeServidor
+    Private Sub LlegoRespuestaDeSwitch(Mensaje As String) Handles _CnxTCP.evtLlegoMensajeDeServidor
         If _trazaEncendida Then
             LoguearTraza("RECIBO TCP/IP: " & Mensaje)
         End If
