@@ -372,11 +372,11 @@ Public Class POS
                 Throw New Exception("Puerto Destino es obligatorio!".ToUpper)
             End If
 
-            Dim MsgEnviadoAlSwitch As String = ""
+            Dim RespuestaDelSwitch As String = ""
             Dim IpConectada As Integer = 1
-            MsgEnviadoAlSwitch = Me.EnviarDatosAlSwitch(objMsg, IpConectada)
+            RespuestaDelSwitch = Me.EnviarDatosAlSwitch(objMsg, IpConectada)
 
-            Dim RespuestaAEnviarAlPOS As New MensajeComResultReenviarETHPOS(CodRetornoOk, "", MsgEnviadoAlSwitch, IpConectada)
+            Dim RespuestaAEnviarAlPOS As New MensajeComResultReenviarETHPOS(CodRetornoOk, "", RespuestaDelSwitch, IpConectada)
             EnviarleDatosAlPOS(RespuestaAEnviarAlPOS, True)
 
         Catch ex As Exception
@@ -420,8 +420,8 @@ Public Class POS
     Private Function EnviarDatosAlSwitch(ByVal objMsg As MensajeComRespReenviarETH, ByRef IpEnUso As Integer) As String
         Try
             Dim RespDesdeSwitch As String = ""
-            ' Response is True only for the HTTP forwarding variant.
-            Dim Response As Boolean = (objMsg.TipoMensajeRecibido = absMensajeComRecibidoDesdePOS.TipoMensajeRecibidoDesdePOS.RespuestaParaReenviarPorETHHttp)
+            ' EsHTTP is True only for the HTTP forwarding variant.
+            Dim EsHTTP As Boolean = (objMsg.TipoMensajeRecibido = absMensajeComRecibidoDesdePOS.TipoMensajeRecibidoDesdePOS.RespuestaParaReenviarPorETHHttp)
             ' The configured timeout is used when it is above zero, and 15 seconds otherwise. A
             ' positive value in the message overrides both.
             Dim TimeoutSegundos As Object = IIf(Me._SegsTimeoutCnxSwitch > 0, Me._SegsTimeoutCnxSwitch, 15)
@@ -439,7 +439,7 @@ Public Class POS
                 TimeoutCnxSegundos = objMsg.TimeoutCnxSegundos
             End If
 
-            Dim CnxTCP As New CnxTCPSwitch(objMsg.DireccionDestinatario, objMsg.PuertoDestinatario, objMsg.DireccionDestinatario2, objMsg.PuertoDestinatario2, tipoIP, Me._TipoEncriptacionSwitch, TimeoutCnxSegundos, CInt(TimeoutSegundos), Response, Me._TrazaEncendida)
+            Dim CnxTCP As New CnxTCPSwitch(objMsg.DireccionDestinatario, objMsg.PuertoDestinatario, objMsg.DireccionDestinatario2, objMsg.PuertoDestinatario2, tipoIP, Me._TipoEncriptacionSwitch, TimeoutCnxSegundos, CInt(TimeoutSegundos), EsHTTP, Me._TrazaEncendida)
             RespDesdeSwitch = CnxTCP.EnviarDatosAlSwitch(objMsg.MensajeEthernet)
             ' This reports which address was actually used, and that value is sent back to the
             ' POS.
