@@ -85,17 +85,17 @@ Public Class HelperMensajeria
     Public Function ControlarCRCYRecortarMensajePOS(ByVal Msg As String) As String
 
         'PROXIMOS 5 CARACTERES DESPUES DEL <LRC>
-        Dim PosInLRC As Integer = CInt(Msg.Substring(Msg.LastIndexOf("<LRC>") + Len("<LRC>"), LARGO_LRC))
+        Dim LargoEsperado As Integer = CInt(Msg.Substring(Msg.LastIndexOf("<LRC>") + Len("<LRC>"), LARGO_LRC))
 
         'MENSAJE ORIGINAL SIN EL CRC
-        Dim MsgConLRCSinCabecera As String = Left(Msg, Len(Msg) - (Len("<FINCMD><LRC>") + LARGO_LRC))
+        Dim MsgSinLRCConCabecera As String = Left(Msg, Len(Msg) - (Len("<FINCMD><LRC>") + LARGO_LRC))
 
         'MENSAJE ORIGINAL SIN CRC Y SIN CABECERA
-        Dim MsgSinLRCNiCabecera As String = MsgConLRCSinCabecera.Substring(Len("<INICMD>"), Len(MsgConLRCSinCabecera) - Len("<INICMD>"))
+        Dim MsgSinLRCNiCabecera As String = MsgSinLRCConCabecera.Substring(Len("<INICMD>"), Len(MsgSinLRCConCabecera) - Len("<INICMD>"))
 
-        If Len(MsgSinLRCNiCabecera) <> PosInLRC Then
+        If Len(MsgSinLRCNiCabecera) <> LargoEsperado Then
             'FALLA LRC
-            Throw New Exception("FALLO LRC, LARGO ESPERADO=" & PosInLRC & " | LARGO REAL=" & Len(MsgSinLRCNiCabecera))
+            Throw New Exception("FALLO LRC, LARGO ESPERADO=" & LargoEsperado & " | LARGO REAL=" & Len(MsgSinLRCNiCabecera))
         End If
 
         Return MsgSinLRCNiCabecera
