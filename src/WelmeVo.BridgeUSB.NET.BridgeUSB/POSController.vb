@@ -562,8 +562,8 @@ Public Class POSController
             ' si no se definio una lista de equipos para negociación broadcast; todos los que reaccionen ingresan al boradcast
             Return True
         End If
-        For Each objPos In _ListaPuertosPOSParaBroadcast
-            If objPos = NroPuertoCom Then
+        For Each PuertoPermitido In _ListaPuertosPOSParaBroadcast
+            If PuertoPermitido = NroPuertoCom Then
                 Return True
             End If
         Next
@@ -576,12 +576,12 @@ Public Class POSController
             Return True
         End If
 
-        For Each objPos In _ListaNombresDispositivos
+        For Each NombrePermitido In _ListaNombresDispositivos
             Dim cad As String
             ' Case-insensitive substring match after trimming, so the entry "ing" accepts
             ' "Ingenico USB".
             cad = NombreDispositivo.ToLower.Trim
-            If cad.Contains(objPos.ToLower.Trim) Then
+            If cad.Contains(NombrePermitido.ToLower.Trim) Then
                 Return True
             End If
         Next
