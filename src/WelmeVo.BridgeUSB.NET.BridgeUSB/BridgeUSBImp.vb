@@ -237,10 +237,10 @@ Public Class BridgeUSBImp : Inherits MarshalByRefObject
         Dim empc As String = objPOS.EmpCod
         Dim termc As String = objPOS.TermCod
         Dim modelo As String = objPOS.Modelo
-        Dim nrosoe As String = objPOS.NroSerie
+        Dim nroserie As String = objPOS.NroSerie
 
         'POS DESCONECTADO
-        RaiseEvent PosDesconectado(empc, termc, modelo, nrosoe)
+        RaiseEvent PosDesconectado(empc, termc, modelo, nroserie)
 
         '' SE DETIENE EL CONTROLADOR POR AHORA EN MANUAL
         POSController.GetInstance.Detener()
