@@ -65,11 +65,7 @@ Public Class HelperMensajeria
     Public Function ObtenerValorCampo(ByVal ListaCampos As Generic.Dictionary(Of String, String), ByVal Campo As String) As String
 
         Try
-            Dim Valor As String = ""
-
-            Valor = ListaCampos(Campo)
-
-            Return Valor
+            Return ListaCampos(Campo)
         Catch ex As Exception
             Throw New Exception(Campo)
         End Try

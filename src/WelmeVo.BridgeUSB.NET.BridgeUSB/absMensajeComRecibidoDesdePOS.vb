@@ -167,9 +167,7 @@ Public MustInherit Class absMensajeComRecibidoDesdePOS
     ''' </summary>
     Protected Function ObtenerValorCampo(ListaCampos As Dictionary(Of String, String), ByVal Campo As String) As String
         Try
-            Dim Valor As String = ""
-            Valor = ListaCampos(Campo)
-            Return Valor
+            Return ListaCampos(Campo)
         Catch ex As Exception
             Return ""
         End Try
