@@ -161,7 +161,6 @@ Public Class BridgeUSBImp : Inherits MarshalByRefObject
 
             Dim objPOS As POS
             Dim StrRespuesta As String = ""
-            Dim UltimaActualizacion As DateTime = Now
             Dim CodigoDeComando As String = strDatosAEnviarAlPOS.Substring(8, 6)
 
             Dim ComandoEspecialDescarga As Boolean = (CodigoDeComando = COMANDO_ESPECIAL_DESCARGA)
@@ -261,7 +260,6 @@ Public Class BridgeUSBImp : Inherits MarshalByRefObject
                                              nombreEnPos As String)
 
         Dim LugarDDL As String = Application.StartupPath & IO.Path.DirectorySeparatorChar & "ddl.exe"
-        Dim fileNameComplete As String = Application.ExecutablePath.ToString()
 
         If Not My.Computer.FileSystem.FileExists(LugarDDL) Then
             Throw New Exception("BRIDGE NO ENCUENTRA ARCHIVO " & LugarDDL)

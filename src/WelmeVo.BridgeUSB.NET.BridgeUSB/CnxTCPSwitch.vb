@@ -162,7 +162,6 @@ Friend Class CnxTCPSwitch
         Dim DBLTiempoInicio As DateTime = Now
         CargarDatosConexionParaIpEnUso()
         _CnxTCP.Conectar()
-        Dim timeout As Boolean = False
 
         While Not _CnxTCP.EstadoConexion = Common.TCP.Client.ITransActTCPClient.EstadoClienteConectado.ConexionEstablecida
             ' Polls every 30 ms until connected or until _SegundosTimeoutCnx is exceeded. In

@@ -381,7 +381,6 @@ Public Class POSController
         ' se obtienen los dispositivos COM disponible (conectado ) en el sistema
         Try
 
-            Dim dispositivosConectados = 0
             Dim stringMO As String
             Dim objectName As String
 
