@@ -161,7 +161,6 @@ Public Class BridgeUSBImp : Inherits MarshalByRefObject
 
             Dim objPOS As POS
             Dim StrRespuesta As String = ""
-            Dim UltimaActualizacion As DateTime = Now
             Dim CodigoDeComando As String = strDatosAEnviarAlPOS.Substring(8, 6)
 
             Dim ComandoEspecialDescarga As Boolean = (CodigoDeComando = COMANDO_ESPECIAL_DESCARGA)
@@ -237,10 +236,10 @@ Public Class BridgeUSBImp : Inherits MarshalByRefObject
         Dim empc As String = objPOS.EmpCod
         Dim termc As String = objPOS.TermCod
         Dim modelo As String = objPOS.Modelo
-        Dim nrosoe As String = objPOS.NroSerie
+        Dim nroserie As String = objPOS.NroSerie
 
         'POS DESCONECTADO
-        RaiseEvent PosDesconectado(empc, termc, modelo, nrosoe)
+        RaiseEvent PosDesconectado(empc, termc, modelo, nroserie)
 
         '' SE DETIENE EL CONTROLADOR POR AHORA EN MANUAL
         POSController.GetInstance.Detener()
@@ -261,7 +260,6 @@ Public Class BridgeUSBImp : Inherits MarshalByRefObject
                                              nombreEnPos As String)
 
         Dim LugarDDL As String = Application.StartupPath & IO.Path.DirectorySeparatorChar & "ddl.exe"
-        Dim fileNameComplete As String = Application.ExecutablePath.ToString()
 
         If Not My.Computer.FileSystem.FileExists(LugarDDL) Then
             Throw New Exception("BRIDGE NO ENCUENTRA ARCHIVO " & LugarDDL)
