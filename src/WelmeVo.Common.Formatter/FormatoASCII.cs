@@ -20,7 +20,6 @@ namespace WelmeVo.Common.Formatter
         /// <param name="bDerecha"> true = completa a la derecha false = completa a la izq </param>
         public string ASCIItoBCD(string sString, int nBytes = 0, bool bDerecha = false)
         {
-            string ASCIIToBCDRet = default;
             // "=" is turned into the nibble D before packing, so an input such as "123=45" packs
             // as if it were "123D45".
             sString = Strings.Replace(sString, "=", "D", 1, -1, CompareMethod.Binary); 
@@ -87,8 +86,7 @@ namespace WelmeVo.Common.Formatter
                 }
             }
 
-            ASCIIToBCDRet = resultado;
-            return ASCIIToBCDRet;
+            return resultado;
         }
 
         /// <summary>
@@ -99,7 +97,6 @@ namespace WelmeVo.Common.Formatter
         /// <returns>Cadena convertida</returns>
         public string BCDtoASCII(string sString)
         {
-            string BCDtoASCII = default;
             long entero;
             string binario;
             string hexden;
@@ -120,14 +117,11 @@ namespace WelmeVo.Common.Formatter
             }
 
             cadenaresultado = Strings.Trim(cadenaresultado);
-            BCDtoASCII = cadenaresultado;
-            return BCDtoASCII;
+            return cadenaresultado;
         }
 
         public string BINtoHEX(string sBinario)
         {
-            string BINtoHEXRet = default;
-
             var nroBinarioHex = "";
             long total = Strings.Len(sBinario);
 
@@ -138,14 +132,11 @@ namespace WelmeVo.Common.Formatter
                 nroBinarioHex = nroBinarioHex + PasaBIN4ToHEX(Strings.Mid(sBinario, (int)i, 4));
             }
 
-            BINtoHEXRet = nroBinarioHex;
-            return BINtoHEXRet;
+            return nroBinarioHex;
         }
 
         public string HEXtoBIN(string sHex)
         {
-            string HEXtoBINRet = default;
-
             var nroHexBin = "";
             long total = Strings.Len(sHex);
 
@@ -156,8 +147,7 @@ namespace WelmeVo.Common.Formatter
                 nroHexBin = nroHexBin + PasaHEXToBIN4(Strings.Mid(sHex, (int)i, 1));
             }
 
-            HEXtoBINRet = nroHexBin;
-            return HEXtoBINRet;
+            return nroHexBin;
         }
 
         /// <summary>
@@ -168,8 +158,6 @@ namespace WelmeVo.Common.Formatter
         /// <returns>Cadena de caracteres HEXADECIMAL</returns>
         public string ASCIIToHEX(string sAsciiData)
         {
-            string ASCIIToHEXRet = default;
-
             string Cadena;
             var CadenaResultado = "";
             long total = Strings.Len(sAsciiData);
@@ -189,8 +177,7 @@ namespace WelmeVo.Common.Formatter
                 Cadena = "";
             }
 
-            ASCIIToHEXRet = CadenaResultado;
-            return ASCIIToHEXRet;
+            return CadenaResultado;
         }
 
         /// <summary>
@@ -201,8 +188,6 @@ namespace WelmeVo.Common.Formatter
         /// <returns>Cadena de caracteres Ascii</returns>
         public string HEXToASCII(string sHexData)
         {
-            string HEXToASCIIRet = default;
-
             string Cadena;
             var CadenaResultado = "";
             long total = Strings.Len(sHexData);
@@ -217,8 +202,7 @@ namespace WelmeVo.Common.Formatter
                 CadenaResultado = CadenaResultado + Conversions.ToString(Strings.Chr((int)HEXToDEC(Cadena)));
             }
 
-            HEXToASCIIRet = CadenaResultado;
-            return HEXToASCIIRet;
+            return CadenaResultado;
         }
 
         /// <summary>
@@ -229,8 +213,6 @@ namespace WelmeVo.Common.Formatter
         /// <returns>Numero Decimal Long</returns>
         public long HEXToDEC(string sHexData)
         {
-            long HEXToDECRet = default;
-
             double exponencia = 1d;
 
             double hexValor = 0d;
@@ -269,8 +251,7 @@ namespace WelmeVo.Common.Formatter
                 exponencia = exponencia * 16d;
             }
 
-            HEXToDECRet = (long)Math.Round(hexValor);
-            return HEXToDECRet;
+            return (long)Math.Round(hexValor);
         }
 
         /// <summary>
@@ -337,7 +318,7 @@ namespace WelmeVo.Common.Formatter
         /// <returns>String de Caracteres de 4 bits binarios</returns>
         public string PasaHEXToBIN4(string CarHex)
         {
-            string PasaHEXToBIN4 = default;
+            string PasaHEXToBIN4;
 
             // Spaces around the character are trimmed first, so " A" still maps to "1010".
             switch (Strings.Trim(CarHex))
@@ -442,7 +423,7 @@ namespace WelmeVo.Common.Formatter
         /// <returns>Caracter Hexadecimal</returns>
         public string PasaBIN4ToHEX(string Binario)
         {
-            string PasaBIN4ToHEX = default;
+            string PasaBIN4ToHEX;
 
             switch (Binario)
             {
@@ -539,8 +520,6 @@ namespace WelmeVo.Common.Formatter
 
         private string PasaABinario(long NroDecimal, int Longitud = 0)
         {
-            string PasaABinario = default;
-
             long NroDecimalTmp;
 
             NroDecimalTmp = NroDecimal;
@@ -572,18 +551,15 @@ namespace WelmeVo.Common.Formatter
                 }
             }
 
-            PasaABinario = cadenaBinaria;
-            return PasaABinario;
+            return cadenaBinaria;
         }
 
         private long PasaADecimal(string NroBinario)
         {
-            long PasaADecimalRet = default;
-
             // A string with no "1" returns 0 at once, and this covers empty input.
             if (Strings.InStr(1, NroBinario, "1", CompareMethod.Binary) == 0)
             {
-                return PasaADecimalRet = 0L;
+                return 0L;
             }
 
             long posicion;
@@ -601,18 +577,15 @@ namespace WelmeVo.Common.Formatter
                 valorDecimal = valorDecimal + Exponencial((long)2L, (long)(Strings.Len(cadena) - posicion));
             }
 
-            PasaADecimalRet = valorDecimal;
-            return PasaADecimalRet;
+            return valorDecimal;
         }
 
         private long Exponencial(long Base, long Exponente)
         {
-            long ExponencialRet = default;
-
             // Any exponent of zero or below returns 1, because the loop below does not run for
             // those values.
             if (Exponente == 0L)
-                return ExponencialRet = 1L;
+                return 1L;
 
             long product;
 
@@ -625,8 +598,7 @@ namespace WelmeVo.Common.Formatter
                 product = product * Base;
             }
 
-            ExponencialRet = product;
-            return ExponencialRet;
+            return product;
         }
     }
 }
