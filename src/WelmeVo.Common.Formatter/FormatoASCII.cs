@@ -58,7 +58,7 @@ namespace WelmeVo.Common.Formatter
             }
 
             // Integer division drops any trailing bits that do not fill a whole byte.
-            longitud = (long)Strings.Len(cadenatmp) / 8L;
+            longitud = Strings.Len(cadenatmp) / 8L;
             string resultado = "";
 
             for (long i = 1L; i <= longitud; i++)
@@ -574,7 +574,7 @@ namespace WelmeVo.Common.Formatter
             while (Strings.InStr((int)(posicion + 1L), cadena, "1", CompareMethod.Text) != 0)
             {
                 posicion = Strings.InStr((int)(posicion + 1L), cadena, "1", CompareMethod.Text);
-                valorDecimal = valorDecimal + Exponencial((long)2L, (long)(Strings.Len(cadena) - posicion));
+                valorDecimal = valorDecimal + Exponencial(2L, Strings.Len(cadena) - posicion);
             }
 
             return valorDecimal;
