@@ -23,7 +23,7 @@ namespace WelmeVo.Common.Formatter
             // "=" is turned into the nibble D before packing, so an input such as "123=45" packs
             // as if it were "123D45".
             sString = Strings.Replace(sString, "=", "D", 1, -1, CompareMethod.Binary); 
-            string cadenatmp;
+            string cadenaBinaria;
             var longitud = (long)Strings.Len(sString);
 
             // This tests for an odd number of characters: a fractional half differs from the
@@ -45,7 +45,7 @@ namespace WelmeVo.Common.Formatter
             }
 
             longitud = Strings.Len(sString);
-            cadenatmp = "";
+            cadenaBinaria = "";
 
             // Each character becomes four bit characters. A character outside 0-9 and A-F,
             // including lowercase a-f, adds no bits, so later nibbles shift and the bit count may
@@ -54,17 +54,17 @@ namespace WelmeVo.Common.Formatter
             {
                 string pCarHex;
                 pCarHex = Strings.Mid(sString, (int)i, 1);
-                cadenatmp = cadenatmp + PasaHEXToBIN4(pCarHex);
+                cadenaBinaria = cadenaBinaria + PasaHEXToBIN4(pCarHex);
             }
 
             // Integer division drops any trailing bits that do not fill a whole byte.
-            longitud = Strings.Len(cadenatmp) / 8L;
+            longitud = Strings.Len(cadenaBinaria) / 8L;
             string resultado = "";
 
             for (long i = 1L; i <= longitud; i++)
             {
                 // Bit positions (i*8)-7 through i*8 form byte i. For i = 2 that is bits 9 to 16.
-                resultado = resultado + Conversions.ToString(Strings.Chr((int)PasaADecimal(Strings.Mid(cadenatmp, (int)((i * 8L) - 7L), 8))));
+                resultado = resultado + Conversions.ToString(Strings.Chr((int)PasaADecimal(Strings.Mid(cadenaBinaria, (int)((i * 8L) - 7L), 8))));
             }
 
             var entero = Strings.Len(resultado);
@@ -99,7 +99,7 @@ namespace WelmeVo.Common.Formatter
         {
             long entero;
             string binario;
-            string hexden;
+            string hexder;
             string hexizq;
             string cadenaresultado = "";
             long total = Strings.Len(sString);
@@ -111,9 +111,9 @@ namespace WelmeVo.Common.Formatter
                 entero = Strings.Asc(Strings.Mid(sString, (int)i, 1));
                 binario = PasaABinario(entero, 8);
                 hexizq = PasaBIN4ToHEX(Strings.Mid(binario, 1, 4));
-                hexden = PasaBIN4ToHEX(Strings.Mid(binario, 5, 4));
+                hexder = PasaBIN4ToHEX(Strings.Mid(binario, 5, 4));
                 // The trim only removes spaces, so the hex digits added here are kept.
-                cadenaresultado = Strings.Trim(cadenaresultado + hexizq + hexden);
+                cadenaresultado = Strings.Trim(cadenaresultado + hexizq + hexder);
             }
 
             cadenaresultado = Strings.Trim(cadenaresultado);
