@@ -32,7 +32,6 @@ Public Class Cifrado
     End Enum
 
     Public Function GenerarPlainPassword(ByVal LenPass As Integer) As String
-        Dim h As New Helper
         Dim I, L As Integer
         Dim strPassword As String = String.Empty
         Dim rng As New RNGCryptoServiceProvider()
@@ -143,7 +142,6 @@ Public Class Cifrado
         Return EncryptedData
     End Function
     Private Function EncryptData3DES_ECB(ByRef Data As String, ByVal Password As String, ByVal Helper As Helper) As String
-        Dim EncryptedData As String = ""
         Dim sKeyA, sKeyB, sKeyC As String
         sKeyA = ""
         sKeyB = ""
@@ -153,8 +151,7 @@ Public Class Cifrado
         Data = EncryptDataDES(Data, sKeyA, False)
         Data = DecryptDataDES(Data, sKeyB, True)
         Data = EncryptDataDES(Data, sKeyC, True)
-        EncryptedData = Data
-        Return EncryptedData
+        Return Data
 
     End Function
     Private Function EncryptData3DES_CBC(ByRef Data As String, ByVal Password As String, ByVal _IV As Byte(), ByVal Helper As Helper) As String
@@ -219,12 +216,10 @@ Public Class Cifrado
         Return DecryptedData
     End Function
     Private Function DecryptData3DES_ECB(ByRef Data As String, ByVal sKeyA As String, ByVal sKeyB As String, ByVal sKeyC As String) As String
-        Dim DecryptedData As String = ""
         Data = DecryptDataDES(Data, sKeyC, True)
         Data = EncryptDataDES(Data, sKeyB, True)
         Data = DecryptDataDES(Data, sKeyA, False)
-        DecryptedData = Data
-        Return DecryptedData
+        Return Data
     End Function
     Private Function DecryptData3DES_CBC(ByVal Data As String, ByVal _IV As Byte(), ByVal Helper As Helper, ByVal sKeyA As String, ByVal sKeyB As String, ByVal sKeyC As String) As String
         Dim Result As String = ""

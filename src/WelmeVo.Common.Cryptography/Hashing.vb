@@ -83,18 +83,14 @@ Public Class Hashing
             ' CalcHash returns Nothing on failure. ByteArrayToHexString then throws on it, and
             ' the Catch turns that into "".
             Dim bHash As Byte() = CalcHash(bData)
-            Dim strResult As String = _Helper.ByteArrayToHexString(bHash)
-            Return (strResult)
+            Return (_Helper.ByteArrayToHexString(bHash))
         Catch ex As Exception
             Return ("")
         End Try
     End Function
 
     Private Function CalcHash(ByVal Data As Byte()) As Byte()
-        Dim wErrNum As String = ""
-
         Try
-            Dim wReturn As Byte() = Nothing
             Dim hash As System.Security.Cryptography.HashAlgorithm = Nothing
             ' An unlisted value leaves hash as Nothing. ComputeHash then throws, and the
             ' method returns Nothing.
@@ -113,8 +109,7 @@ Public Class Hashing
             End Select
             Dim aHash As Byte() = hash.ComputeHash(Data)
             hash.Dispose()
-            wReturn = aHash
-            Return wReturn
+            Return aHash
         Catch ex As Exception
             Return Nothing
         End Try
