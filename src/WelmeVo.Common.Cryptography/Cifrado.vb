@@ -166,7 +166,7 @@ Public Class Cifrado
         Dim LongitudFaltante As Integer
         If _Padding = Paddings.PKCS7 Then
             LongitudFaltante = 8 - Len(Data) Mod 8
-            Data = Data.PadRight(CInt(Len(Data) + LongitudFaltante), CChar(Trim(CStr(Chr(LongitudFaltante)))))
+            Data = Data.PadRight(Len(Data) + LongitudFaltante, CChar(Trim(CStr(Chr(LongitudFaltante)))))
         End If
 
         For Each BloqueData8Bytes As String In GetBloques8Bytes(Data)
@@ -176,7 +176,7 @@ Public Class Cifrado
             BloqueData8Bytes = ""
             For Each b As Byte In aBloqueData8
                 '4.2 Save result from XOR block 
-                BloqueData8Bytes &= CStr(Chr(CInt(CInt(b) Xor CInt(CypherBlock(i)))))
+                BloqueData8Bytes &= CStr(Chr(CInt(b) Xor CInt(CypherBlock(i))))
                 i += 1
             Next
             '5. encryption of BlockToCrypt
@@ -238,7 +238,7 @@ Public Class Cifrado
             sBloqueData8Bytes = ""
             For Each b As Byte In aBloqueData8
                 '4.1 XOR block with cipher block 
-                sBloqueData8Bytes &= CStr(Chr(CInt(CInt(b) Xor CInt(CypherBlock(i)))))
+                sBloqueData8Bytes &= CStr(Chr(CInt(b) Xor CInt(CypherBlock(i))))
                 i += 1
             Next
             CypherBlock = Helper.GetBytesFromString(sBloqueDataTemp)
