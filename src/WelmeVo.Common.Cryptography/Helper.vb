@@ -321,7 +321,7 @@ Friend Class CertificadoPEM
 
 
             Return RSA
-        Catch generatedExceptionName As Exception
+        Catch ex As Exception
             Return Nothing
         Finally
             ' Closing the reader also closes the MemoryStream.
@@ -367,7 +367,7 @@ Friend Class CertificadoPEM
             RSAKeyInfo.Exponent = E
             RSA.ImportParameters(RSAKeyInfo)
             Return RSA
-        Catch generatedExceptionName As Exception
+        Catch ex As Exception
             Return Nothing
         Finally
             binr.Close()
@@ -427,9 +427,9 @@ Friend Class CertificadoPEM
     ''' </summary>
     Private Function LoadArrayKeyFile(ByVal fileName As String, ByVal keyPrivate As Boolean) As Byte()
         Dim fs As New FileStream(fileName, FileMode.Open, FileAccess.Read)
-        Dim completador As Integer = CInt(fs.Length)
-        Dim resultado As Byte() = New Byte(completador - 1) {}
-        completador = fs.Read(resultado, 0, completador)
+        Dim largo As Integer = CInt(fs.Length)
+        Dim resultado As Byte() = New Byte(largo - 1) {}
+        largo = fs.Read(resultado, 0, largo)
         fs.Close()
         If (keyPrivate) Then
             Return GetPem("RSA PRIVATE KEY", resultado)
